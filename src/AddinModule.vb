@@ -128,9 +128,8 @@ Public Class AddinModule
                 finalTaskId = myApp.ActiveCell.Task.UniqueID
 
                 finalTask = myApp.ActiveCell.Task.OutlineParent
-                ' The walk stops at the ancestor whose parent is the project summary task (Unique
-                ' ID 0). That top-level ancestor is not added.
-                While finalTask.OutlineParent.UniqueID > 0
+                ' The walk gathers every ancestor below the project summary task (Unique ID 0).
+                While finalTask IsNot Nothing AndAlso finalTask.UniqueID > 0
                     idsNotToHide.Add(finalTask.UniqueID)
                     finalTask = finalTask.OutlineParent
                 End While

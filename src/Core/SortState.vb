@@ -12,13 +12,9 @@ Namespace Core
         Private _sortDescriptions As New List(Of SortDescription)
 
         ''' <summary>
-        ''' The columns' widths in DIPs, in column order.
+        ''' The columns' widths in DIPs, in column order; Nothing until widths are stored.
         ''' </summary>
         Public Property ColumnWidths As List(Of Double)
-
-        Public Sub New()
-            ColumnWidths = New List(Of Double)
-        End Sub
 
         ''' <summary>
         ''' Stores the columns' actual widths and the grid's current sort descriptions.

@@ -227,6 +227,9 @@ Namespace Microsoft.Office.Interop.MSProject
             If fromTask Is toTask Then Throw New ArgumentException("A task cannot be linked to itself.")
             If fromTask.Parent IsNot Me OrElse toTask.Parent IsNot Me Then Throw New ArgumentException("Both tasks must be in this project.")
             Dim link = _links.FirstOrDefault(Function(l) l.From Is fromTask AndAlso l.To Is toTask)
+            If link Is Nothing AndAlso Reaches(toTask, fromTask) Then
+                Throw New InvalidOperationException("The link would create a circular relationship (" & fromTask.ID & " to " & toTask.ID & ").")
+            End If
             If link Is Nothing Then
                 link = New TaskDependency(Me, fromTask, toTask)
                 _links.Add(link)
@@ -235,6 +238,22 @@ Namespace Microsoft.Office.Interop.MSProject
             link.Lag = lag
             MarkChanged()
             Return link
+        End Function
+
+        ''' <summary>True when a chain of successor links leads from one task to the other.</summary>
+        Private Function Reaches(fromTask As Task, toTask As Task) As Boolean
+            Dim seen As New HashSet(Of Task)
+            Dim pending As New Stack(Of Task)({fromTask})
+            While pending.Count > 0
+                Dim t = pending.Pop()
+                If t Is toTask Then Return True
+                If seen.Add(t) Then
+                    For Each l In _links.Where(Function(x) x.From Is t)
+                        pending.Push(l.To)
+                    Next
+                End If
+            End While
+            Return False
         End Function
 
         Friend Function IsFormulaField(id As Integer) As Boolean

@@ -382,10 +382,10 @@ Partial Public Class InspectScheduleModel
             Dim endCol As Long = startCol + rngInput.Columns.Count - 1
 
             ' Remove the check name from the selected check data list because the exclude sheet does not have the
-            ' check names at the top in the template. The ordering of Checks provided by the collection shares the 
-            ' same ordering as found on the exclusion sheet.
+            ' check names at the top in the template. The template serves every view, so its columns follow all
+            ' the checks, not only the open view's Checks.
             Dim selectedChkData As List(Of InspectScheduleViewModel.InspectCheckData) =
-                Checks.Where(
+                ViewModel.CheckGroups(ViewManagerViews.InspectScheduleView_All).Where(
                     Function(chk As InspectScheduleViewModel.InspectCheckData)
                         ' OBTEREL checks have no column in the exclusion table, so they are dropped
                         ' here the same way InsertExclusionData drops them.
@@ -399,10 +399,11 @@ Partial Public Class InspectScheduleModel
             ' selected, then remove the column
             For cellCol As Long = endCol To startCol Step -1
                 ' Column offset maps to the same list order as InsertExclusionData uses: UniqueID
-                ' order with OPDEC checks left out. With AllChecks starting at column 5, column 7
+                ' order with OBTEREL checks left out. With AllChecks starting at column 5, column 7
                 ' is the third such check. The AllChecks width must equal that list's length.
+                ' Only the columns of the open view's selected checks stay.
                 Dim selChkDataIdx As Integer = cellCol - startCol
-                If Not selectedChkData(selChkDataIdx).Selected Then
+                If Not selectedChkData(selChkDataIdx).Selected OrElse Not Checks.Contains(selectedChkData(selChkDataIdx)) Then
                     ' The check was not selected so its column should be deleted
                     excludeSheet.Columns(cellCol).Delete(Excel.XlDeleteShiftDirection.xlShiftToLeft)
                 End If
@@ -450,14 +451,15 @@ Partial Public Class InspectScheduleModel
 
         Dim chkColumnIndices As Dictionary(Of Long, Long) = New Dictionary(Of Long, Long)
         ' Check columns start at absolute column 5 whatever column ExclusionDataStart sits in.
-        ' Checks are ordered by UniqueID and OPDEC checks are skipped, so the third non-OPDEC
-        ' check lands in column 7. The name skipped actually counts the checks already placed.
+        ' All checks (the template serves every view) are ordered by UniqueID and OBTEREL checks
+        ' are skipped, so the third non-OBTEREL check lands in column 7. The name skipped actually
+        ' counts the checks already placed.
         Dim IDCol As Long = 5
         Dim skipped As Integer = 0
         Dim finalCol As Long
 
         Dim rowIndex As Long = startRow
-        For Each chkData In Checks.OrderBy(
+        For Each chkData In ViewModel.CheckGroups(ViewManagerViews.InspectScheduleView_All).OrderBy(
             Function(chk As InspectScheduleViewModel.InspectCheckData)
                 Return chk.UniqueID
             End Function)

@@ -536,9 +536,9 @@ Namespace MVVM.Model
                     New ReportColumnMapping("DurationDisplay", 9),
                     New ReportColumnMapping("Notes", 10),
                     New ReportColumnMapping("Impact", 11),
-                    New ReportColumnMapping("Comments", 12),
-                    New ReportColumnMapping("CustomValues", CUSTOMCOL_START)
+                    New ReportColumnMapping("Comments", 12)
                 }
+                If IncludeCustomCols = True Then tableMappings.Add(New ReportColumnMapping("CustomValues", CUSTOMCOL_START))
 
                 'convert the task array
                 Dim tableData(,) As Object = ExcelHelper.ConvertListToArray(Data.Tasks, tableMappings)

@@ -546,6 +546,8 @@ Public MustInherit Class Report(Of T)
         Try
             ' Any failure to read or parse the file gives the same InvalidCalendarData result.
             CalendarSettings = CalendarSettings.Read(CalendarDataFile)
+            ' Read gives Nothing when no calendar has been imported.
+            If CalendarSettings Is Nothing Then Return ValidationResult.Failure(FailureMessages(FailureTypes.InvalidCalendarData))
         Catch ex As Exception
             Result = ValidationResult.Failure(FailureMessages(FailureTypes.InvalidCalendarData))
             Return Result

@@ -98,9 +98,9 @@ Public Class SlippedTasksReport
             If excludeExclusions Then
                 ' The match is a case-sensitive substring test, so a field such as "Hold {SLT}" is
                 ' excluded but "{slt}" is not.
-                exclusionFlteredTasks = allTasks.Where(Function(t As ReportTaskData) Not t.ExcludeFieldValue.Contains(ExclusionTag)).ToList
+                exclusionFlteredTasks = tasksOnly.Where(Function(t As ReportTaskData) Not t.ExcludeFieldValue.Contains(ExclusionTag)).ToList
             Else
-                exclusionFlteredTasks = allTasks
+                exclusionFlteredTasks = tasksOnly
             End If
 
             'Check for baselined tasks that either:

@@ -60,6 +60,8 @@ Public Class ReportsViewModel
         }
 
         LoadSettings()
+        ' Turning Variances' IncludePrior off clears the prior file's availability; turning it on works it out again.
+        AddHandler Variances.PropertyChanged, Sub(sender, e) If e.PropertyName = NameOf(VariancesReport.IncludePrior) AndAlso Variances.IncludePrior Then SetPriorFileAvailability()
 
         'set Relay Commands
         ShowPageCommand = New RelayCommand(AddressOf ShowPage)

@@ -943,11 +943,12 @@ Public Class SettingsViewModel
 		oldFileName = oldName & ".xml"
 		oldFilePath = SettingsFilePath & IO.Path.DirectorySeparatorChar & oldFileName
 
-		legacyOldDir = SettingsFilePath.Replace(TITLE, "") & IO.Path.GetFileNameWithoutExtension(oldFileName)
+		' Each profile keeps its tools' settings in AppDataBasePath\<profile>, the folder SaveProfile creates.
+		legacyOldDir = IO.Path.Combine(Common.AppDataBasePath, IO.Path.GetFileNameWithoutExtension(oldFileName))
 
 		newFileName = newName & ".xml"
 
-		legacyNewDir = SettingsFilePath.Replace(TITLE, "") & IO.Path.GetFileNameWithoutExtension(newFileName)
+		legacyNewDir = IO.Path.Combine(Common.AppDataBasePath, IO.Path.GetFileNameWithoutExtension(newFileName))
 
 		bareNewFileName = IO.Path.GetFileNameWithoutExtension(newFileName)
 
@@ -983,11 +984,10 @@ Public Class SettingsViewModel
 		ProfileList.Remove(oldName)
 		ProfileList.Add(newName)
 		ProfileName = newName
-		SaveProfile(False)
 
 		' The folder is renamed only after the file rename succeeded, and only when the target
-		' folder does not already exist. A failure here leaves the profile renamed with its folder
-		' under the old name.
+		' folder does not already exist, before SaveProfile creates it. A failure here leaves the
+		' profile renamed with its folder under the old name.
 		If IO.Directory.Exists(legacyOldDir) And Not IO.Directory.Exists(legacyNewDir) Then
 			Try
 				My.Computer.FileSystem.RenameDirectory(legacyOldDir, bareNewFileName)
@@ -998,6 +998,7 @@ Public Class SettingsViewModel
 				Core.Message.ShowMessage(New Core.ShowMessageBoxArgs(responseMessage, TITLE, MessageBoxButtons.OK, MessageBoxIcon.Warning), ViewWindow)
 			End Try
 		End If
+		SaveProfile(False)
 	End Sub
 
 	''' <summary>
