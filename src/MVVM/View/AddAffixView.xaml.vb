@@ -38,6 +38,16 @@ Namespace MVVM.View
             End If
         End Sub
 
+        ' Each grid's Tag holds its AffixSwitch. The commands are read here, since the view model
+        ' creates them anew whenever it reloads.
+        Private Sub AffixGrid_BeginningEdit(sender As Object, e As DataGridBeginningEditEventArgs)
+            _viewModel.StoreEditValueCommand.Execute(CType(sender, DataGrid).Tag)
+        End Sub
+
+        Private Sub AffixGrid_CellEditEnding(sender As Object, e As DataGridCellEditEndingEventArgs)
+            _viewModel.UpdateAffixCommand.Execute(New Core.ContextualEventArgs(e, CType(sender, DataGrid).Tag))
+        End Sub
+
     End Class
 
 End Namespace

@@ -20,6 +20,10 @@ Public Partial Class AddCommonLinksView
 
     End Sub
 
+    Private Sub dgvTasks_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
+        _viewModel.OnSelectionChangedCommand.Execute(dgvTasks)
+    End Sub
+
 End Class
 
 End Namespace

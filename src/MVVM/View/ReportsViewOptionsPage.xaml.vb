@@ -42,6 +42,28 @@ Namespace MVVM.View
             End If
         End Sub
 
+        ''' <summary>
+        ''' Each section's search box filters its available columns by display name, ignoring case;
+        ''' a blank search shows them all.
+        ''' </summary>
+        Private Sub SearchText_TextChanged(sender As Object, e As TextChangedEventArgs)
+            Dim searchBox As TextBox = CType(sender, TextBox)
+            Dim available As ListBox = Nothing
+            Select Case searchBox.Name
+                Case "SearchTextTNSTextBox"
+                    available = AvailableColsTNS
+                Case "SearchTextLATextBox"
+                    available = AvailableColsLA
+                Case "SearchTextCEITextBox"
+                    available = AvailableColsCEI
+            End Select
+            If available Is Nothing Then Exit Sub
+
+            Dim searchText As String = searchBox.Text
+            available.Items.Filter = Function(item As Object) String.IsNullOrWhiteSpace(searchText) OrElse
+                                         (TypeOf item Is ProjFieldData AndAlso DirectCast(item, ProjFieldData).FieldDisplayName.IndexOf(searchText, StringComparison.OrdinalIgnoreCase) >= 0)
+        End Sub
+
         Private Sub UpdateSelectedColumns(listBox As ListBox, collection As ObservableCollection(Of ProjFieldData))
             collection.Clear()
             For Each item As Object In listBox.SelectedItems

@@ -31,6 +31,14 @@ Namespace MVVM.View
                 _viewModel.ToggleAllSelection(cb.IsChecked.Value)
             End If
         End Sub
+
+        Private Sub DataGridExclusions_BeginningEdit(sender As Object, e As DataGridBeginningEditEventArgs)
+            _viewModel.StoreEditValueCommand.Execute(Nothing)
+        End Sub
+
+        Private Sub DataGridExclusions_CellEditEnding(sender As Object, e As DataGridCellEditEndingEventArgs)
+            _viewModel.UpdateExcludeTextCommand.Execute(e)
+        End Sub
     End Class
 
 End Namespace

@@ -411,7 +411,7 @@ Namespace MVVM.ViewModel
 
             IgnoreSelectedEvents = False
 
-            ButtonsEnabled(switch) = False
+            SetButtonsEnabled(switch)
 
         End Sub
 

@@ -145,7 +145,7 @@ Public Class TitleCaseTextViewModel : Inherits ObservableObject
         End Set
     End Property
 
-    Private _exclusionInput As String
+    Private _exclusionInput As String = ""
     Public Property ExclusionInput As String
         Get
             Return _exclusionInput
