@@ -363,6 +363,10 @@ Public Class ExcelHelper
             Next
         End If
 
+        If cellsToClear Is Nothing Then
+            Exit Sub
+        End If
+
         ' Capture default template cell color from the template before clearing the source range
         Dim sourceDefaultCellColor = cellsToClear.Parent.Cells(1, 1).Interior.Color
 
@@ -553,11 +557,12 @@ Public Class ExcelHelper
                     Next lastRow
                 End If
             End If
+            If usedRange IsNot Nothing Then
+                Marshal.ReleaseComObject(usedRange)
+                usedRange = Nothing
+            End If
+            Marshal.ReleaseComObject(sheet)
         Next sheet
-
-        If usedRange IsNot Nothing Then
-            Marshal.ReleaseComObject(usedRange) ' Release COM object to prevent memory leak
-        End If
     End Sub
 
     ''' <summary>
@@ -743,7 +748,7 @@ Public Class ExcelHelper
                     ' Quotes, the sheet prefix and the $ signs are removed so only the bare start
                     ' cell remains. For example, "'Sheet1'!$C$4:$C$129" becomes "C4".
                     If j = 2 AndAlso yValuesSheet IsNot Nothing AndAlso
-                        useYValuesIndices.Contains(i) Then
+                        useYValuesIndices IsNot Nothing AndAlso useYValuesIndices.Contains(i) Then
                         rng = rng.Replace(yValuesSheet.Name & "!", "")
                     End If
                     rng = rng.Replace(parentSheet.Name & "!", "")
@@ -768,7 +773,7 @@ Public Class ExcelHelper
 
                     ' 5. Build it back up again
                     Dim fullRefAddress As String
-                    If ySheetLastRow > 0 AndAlso useYValuesIndices.Contains(i) Then
+                    If ySheetLastRow > 0 AndAlso useYValuesIndices IsNot Nothing AndAlso useYValuesIndices.Contains(i) Then
                         ' A series listed in useYValuesIndices ends at ySheetLastRow when that
                         ' value is positive. Every other series ends at newLastRow.
                         fullRefAddress = $"'{sheet.Name}'!" & $"${rngLetter}{rngNumber}:" & $"${rngLetter}{ySheetLastRow}"
@@ -849,8 +854,11 @@ Public Class ExcelHelper
         Try
             ' Close(False) discards unsaved changes. Anything the user needs must be saved before
             ' this point, as PresentFileToUser does.
-            TargetBook?.Close(False)
-            ExcelApp?.Quit() ' DO NOT save the Inspect Data workbook, then close the Excel Application
+            Try
+                TargetBook?.Close(False)
+            Finally
+                ExcelApp?.Quit() ' DO NOT save the Inspect Data workbook, then close the Excel Application
+            End Try
         Catch ex2 As Exception
             Throw ex2
         Finally
