@@ -142,7 +142,7 @@ Public Class ExcelReportHelper
     Public Shared Sub SetOutlineFormatting(reportTable As Excel.ListObject, fieldName As String, taskData As List(Of MVVM.Model.ReportTaskData))
         Dim excelRow As Integer = 1
         Dim excelRange As Excel.Range = Nothing
-        Dim excelColumn As Integer = reportTable.ListColumns(fieldName).Index
+        Dim excelColumn As Integer = If(reportTable IsNot Nothing, reportTable.ListColumns(fieldName).Index, 0)
 
         If reportTable IsNot Nothing AndAlso taskData IsNot Nothing AndAlso taskData.Count <> 0 Then
             Try
@@ -152,6 +152,8 @@ Public Class ExcelReportHelper
                     If tdi.Summary Then
                         excelRange.Font.Bold = True
                     End If
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(excelRange)
+                    excelRange = Nothing
                     excelRow += 1
                 Next
 
