@@ -17,11 +17,11 @@ Public Class DependencyObserve
     Private Shared Sub OnObservableValuePropertyChanged(
     ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
-        NewValueFlag = True
+        Dim elementValueFlag As Boolean = True
 
         Dim _OnPropertyValueChanged As EventHandler = Sub(s, p)
-                                                          If NewValueFlag Then
-                                                              NewValueFlag = False
+                                                          If elementValueFlag Then
+                                                              elementValueFlag = False
                                                               Return
                                                           End If
 
@@ -30,7 +30,11 @@ Public Class DependencyObserve
                                                           OnObservableValueChanged(d, args)
                                                       End Sub
 
-        DependencyPropertyDescriptor.FromProperty(ObservableValueListenerProperty, d.GetType()).AddValueChanged(d, _OnPropertyValueChanged)
+        Dim descriptor As DependencyPropertyDescriptor = DependencyPropertyDescriptor.FromProperty(ObservableValueListenerProperty, d.GetType())
+        Dim oldHandler As EventHandler = TryCast(d.GetValue(ObservableValueHandlerProperty), EventHandler)
+        If oldHandler IsNot Nothing Then descriptor.RemoveValueChanged(d, oldHandler)
+        descriptor.AddValueChanged(d, _OnPropertyValueChanged)
+        d.SetValue(ObservableValueHandlerProperty, _OnPropertyValueChanged)
 
         OnObservableValueChanged(d, e)
     End Sub
@@ -41,7 +45,9 @@ Public Class DependencyObserve
     End Function
 
     Public Shared Event ObservableValueChanged As DependencyPropertyChangedEventHandler
-    Private Shared NewValueFlag As Boolean
+    Private Shared ReadOnly ObservableValueHandlerProperty As DependencyProperty =
+        DependencyProperty.RegisterAttached(
+            "ObservableValueHandler", GetType(EventHandler), GetType(DependencyObserve))
 
     Private Shared Sub OnObservableValueChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         RaiseEvent ObservableValueChanged(d, e)
