@@ -136,9 +136,9 @@ Public Class BoolToGrayForegroundConverter
 
 	Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
 		' Only Black gives True, and every other brush reads as False.
-		If value = Brushes.Black Then
+		If value Is Brushes.Black Then
 			Return True
-		ElseIf value = Brushes.Gray Then
+		ElseIf value Is Brushes.Gray Then
 			Return False
 		Else
 			Return False
