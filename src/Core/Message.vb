@@ -64,11 +64,13 @@ Namespace Core
                         ' just above and put back right after FileOpenEx.
                         projectApp.AutomationSecurity = Microsoft.Office.Core.MsoAutomationSecurity.msoAutomationSecurityForceDisable
 
-                        ' The second argument opens the file read-only.
-                        projectApp.FileOpenEx(projectFile, True)
-
-                        ' Reset the automation security setting
-                        projectApp.AutomationSecurity = _AutoSecSetting
+                        Try
+                            ' The second argument opens the file read-only.
+                            projectApp.FileOpenEx(projectFile, True)
+                        Finally
+                            ' Reset the automation security setting
+                            projectApp.AutomationSecurity = _AutoSecSetting
+                        End Try
 
                         ' The project is looked up by the same path that was opened.
                         Return projectApp.Projects(projectFile)
@@ -121,6 +123,7 @@ Namespace Core
                                                      End If
 
                                                  End Using
+                                                 handle.ReleaseHandle()
 
                                              End Sub)
             Catch ex As Exception
@@ -162,6 +165,8 @@ Namespace Core
                                                  If fileDialog.ShowDialog(handle) = Forms.DialogResult.OK Then
                                                      GetUserSaveFile = fileDialog.FileName
                                                  End If
+                                                 handle.ReleaseHandle()
+                                                 fileDialog.Dispose()
 
                                              End Sub)
             Catch ex As Exception
