@@ -214,7 +214,7 @@ Public Class AddCommonLinksModel
             Dim logItem As LinkResultsData = GetResultData(task, taskData, False, "The task cannot link to itself.")
             results.Add(logItem)
             Return False
-        ElseIf Split(task.UniqueIDPredecessors & "," & task.UniqueIDSuccessors, ",").Contains(taskData.UID) Then
+        ElseIf Split(task.UniqueIDPredecessors & "," & task.UniqueIDSuccessors, ",").Select(Function(s) New String(s.Trim().TakeWhile(Function(c) Char.IsDigit(c)).ToArray())).Contains(CStr(taskData.UID)) Then
             Dim logItem As LinkResultsData = GetResultData(task, taskData, False, "The task is already linked directly.")
             results.Add(logItem)
             Return False
