@@ -99,10 +99,10 @@ Namespace MVVM.Model
                     ' Summary and Child baseline start alignment
 
                     If summ.OutlineChildren.All(Function(c) c.BaselineStart.HasValue) Then
-                        ' The bound is checked against the full date and time here, while
-                        ' SummaryIsMisaligned compares calendar dates only.
+                        ' The bound is checked against calendar dates only, as in
+                        ' SummaryIsMisaligned.
                         commonBaselineStart = summ.OutlineChildren.Min(Function(c) c.BaselineStart.Value)
-                        startMisalign = summ.BaselineStart <> commonBaselineStart
+                        startMisalign = Not summ.BaselineStart.HasValue OrElse summ.BaselineStart.Value.Date <> commonBaselineStart.Date
                     Else
                         startMisalign = True
                         sumNoBLStart = True
@@ -110,7 +110,7 @@ Namespace MVVM.Model
 
                     If summ.OutlineChildren.All(Function(c) c.BaselineFinish.HasValue) Then
                         commonBaselineFinish = summ.OutlineChildren.Max(Function(c) c.BaselineFinish.Value)
-                        finishMisalign = summ.BaselineFinish <> commonBaselineFinish
+                        finishMisalign = Not summ.BaselineFinish.HasValue OrElse summ.BaselineFinish.Value.Date <> commonBaselineFinish.Date
                     Else
                         finishMisalign = True
                         sumNoBLFinish = True
