@@ -411,7 +411,15 @@ Public Class BeiReport
                     ' The range covers the header row plus one row per array row, across the
                     ' table's existing columns. For example, header row 5 with 12 rows gives rows
                     ' 5 to 17.
-                    refreshRange = reportSheet.Range(reportSheet.Cells(tbl.Range.Row, tbl.Range.Column), reportSheet.Cells(tbl.Range.Row + arrayList(i).GetLength(0), tbl.Range.Column + tbl.Range.Columns.Count - 1))
+                    If refreshRange IsNot Nothing Then
+                        Marshal.ReleaseComObject(refreshRange)
+                        refreshRange = Nothing
+                    End If
+                    Dim startCell As Excel.Range = CType(reportSheet.Cells(tbl.Range.Row, tbl.Range.Column), Excel.Range)
+                    Dim endCell As Excel.Range = CType(reportSheet.Cells(tbl.Range.Row + arrayList(i).GetLength(0), tbl.Range.Column + tbl.Range.Columns.Count - 1), Excel.Range)
+                    refreshRange = reportSheet.Range(startCell, endCell)
+                    Marshal.ReleaseComObject(startCell)
+                    Marshal.ReleaseComObject(endCell)
                     tbl.Resize(refreshRange)
                     ' This clears only the local alias. The list entry is still released in
                     ' Finally.
@@ -425,6 +433,7 @@ Public Class BeiReport
                         ' Trend Data
 
 
+                        chatStartRow = arrayList(i).GetLength(0)
                         For j = 0 To arrayList(i).GetLength(0) - 1
                             ' Index 8 is the ninth mapped column, BeiForecastCount, which is only
                             ' numeric for future periods. The first such row marks where the
@@ -438,8 +447,8 @@ Public Class BeiReport
                         ' refreshRange.Row is the header row, so adding the zero-based j gives the
                         ' row just above the first forecast row, which is the last actual period.
                         ' For example, header row 5 and j = 3 give row 8, while the forecast
-                        ' starts on row 9. If no row is numeric, j keeps its start value of 0 and
-                        ' this resolves to the header row.
+                        ' starts on row 9. If no row is numeric, the row count is kept and
+                        ' this resolves to the last data row.
                         chatStartRow = refreshRange.Row + chatStartRow
                         ' This is the last data row. For example, header row 5 with 12 rows gives
                         ' row 17.
