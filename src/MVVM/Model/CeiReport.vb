@@ -655,7 +655,7 @@ Namespace MVVM.Model
                     If tf.Selected Then
                         ' Make sure the selected file exists and is older than the current file, then add it to the report.
                         If File.Exists(tf.FullFileName) AndAlso tf.SortKey < Me.ReportPeriodSortKey Then
-                            If UseMonthlyTrend AndAlso tf.Period.Contains("-W") Then
+                            If UseMonthlyTrend = tf.Period.Contains("-W") Then
                                 Continue For
                             End If
                             td = New CeiTrendData(tf.Period)
