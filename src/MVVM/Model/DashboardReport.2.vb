@@ -233,8 +233,10 @@ Namespace MVVM.Model
                     indexNames.Add("CEI Display", GetIndexFormat(Me.Data.CEI.Value, "CEI"))
                 End If
                 If Me.Data.InspectScheduleResults IsNot Nothing Then
-                    formatValues.Add("CPLI Display", Math.Round(CDbl(Me.Data.InspectScheduleResults.CPLI), 2).ToString("#0.00"))
-                    indexNames.Add("CPLI Display", GetIndexFormat(CDbl(Me.Data.InspectScheduleResults.CPLI), "CPLI"))
+                    If Me.Data.InspectScheduleResults.CPLI IsNot Nothing Then
+                        formatValues.Add("CPLI Display", Math.Round(CDbl(Me.Data.InspectScheduleResults.CPLI), 2).ToString("#0.00"))
+                        indexNames.Add("CPLI Display", GetIndexFormat(CDbl(Me.Data.InspectScheduleResults.CPLI), "CPLI"))
+                    End If
 
                     formatValues.Add("DCMA Pass Count", Me.Data.InspectScheduleResults.DcmaPassCount.ToString)
                     formatValues.Add("DCMA Fail Count", Me.Data.InspectScheduleResults.DcmaFailCount.ToString)
