@@ -253,6 +253,8 @@ Namespace MVVM.Model
                     GoTo Finish
                 End If
 
+                'Set flag to true for constraints removed for any error handling
+                hasRemovedConstraints = True
                 For Each taskMilestone As Task In milestones
 
                     'Store info on constraints
@@ -268,9 +270,6 @@ Namespace MVVM.Model
                     taskMilestone.Deadline = "NA"
 
                 Next
-
-                'Set flag to true for constraints removed for any error handling
-                hasRemovedConstraints = True
 
                 'Recalculate project
                 ThisProject.Application.CalculateProject()
