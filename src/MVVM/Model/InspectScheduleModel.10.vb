@@ -208,9 +208,9 @@ Partial Public Class InspectScheduleModel
             check.Percent = CStr(Math.Round(taskCount / _dcmaDivNAF * 100, 2))
 
             check.Goal = "  = " & taskGoal
-            ' The goal is an exact match with the rounded percent. One negative-float task out of
-            ' 30000 rounds to 0.00 and still passes.
-            check.Score = CDbl(check.Percent) = taskGoal
+            ' The goal is an exact match with the task count. One negative-float task out of
+            ' 30000 rounds to 0.00 but still fails.
+            check.Score = taskCount = taskGoal
         Catch ex As Exception
             Throw ex
         End Try
