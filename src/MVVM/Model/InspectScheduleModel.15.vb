@@ -315,7 +315,7 @@ Partial Public Class InspectScheduleModel
                 ProjectApp.SelectSheet()
                 tsksDECM = ProjectApp.ActiveSelection.Tasks
                 If tsksDECM IsNot Nothing Then
-                    InsertCurrentTag(check.Tag, tsksDECM, Nothing)
+                    InsertCurrentTag(EXCLUDE_TAG & check.Tag, tsksDECM, Nothing)
                     check.Excluded = tsksDECM.Count
 
                 End If
