@@ -196,6 +196,7 @@ Partial Public Class InspectScheduleModel
                 ' Exclusions or not, handle numerator and denominator in one filtered tree
 
                 ProjectApp.FilterEdit(FILTERNAME, True, True, True,,, EvtFieldName, , "equals", "LOE")
+                ProjectApp.FilterEdit(FILTERNAME, True,,,,, "", "Actual Finish", "equals", "NA", "And")
                 ' "contains" selects the LOE tasks that the denominator filter left out.
                 ProjectApp.FilterEdit(FILTERNAME, True,,,,, "", ExclusionsFieldName, "contains", check.ExcludeCode, "And") '(code is field name)
 
