@@ -69,15 +69,16 @@ Partial Public Class InspectScheduleModel
 
                             iDepType = oPredecessor.Type
 
-                            ' Lag is stored in minutes. For these plain duration units it is
-                            ' converted straight to days; any other lag type falls to the
+                            ' Lag is stored in minutes. For elapsed units it is added straight
+                            ' to the date as minutes; any other lag type falls to the
                             ' calendar-aware date arithmetic in the Else branches.
                             Select Case oPredecessor.LagType
-                                Case PjFormatUnit.pjMinutes, PjFormatUnit.pjHours,
-                                     PjFormatUnit.pjDays, PjFormatUnit.pjWeeks,
-                                     PjFormatUnit.pjMonths, PjFormatUnit.pjElapsedMinutes,
+                                Case PjFormatUnit.pjElapsedMinutes,
                                      PjFormatUnit.pjElapsedHours, PjFormatUnit.pjElapsedDays,
-                                     PjFormatUnit.pjElapsedWeeks, PjFormatUnit.pjElapsedMonths
+                                     PjFormatUnit.pjElapsedWeeks, PjFormatUnit.pjElapsedMonths,
+                                     PjFormatUnit.pjElapsedMinutesEstimated, PjFormatUnit.pjElapsedHoursEstimated,
+                                     PjFormatUnit.pjElapsedDaysEstimated, PjFormatUnit.pjElapsedWeeksEstimated,
+                                     PjFormatUnit.pjElapsedMonthsEstimated
 
                                     bIsLagFSBased = True
                                 Case Else
@@ -90,11 +91,9 @@ Partial Public Class InspectScheduleModel
                                 Case PjTaskLinkType.pjFinishToFinish
                                     If lLagDur <> 0 Then
                                         If bIsLagFSBased Then
-                                            ' Worked example: a lag of 960 minutes with 8 hours
-                                            ' per day gives 960 / 60 / 8 = 2 days added to the
-                                            ' predecessor finish as calendar days, not working
-                                            ' days.
-                                            dtPredDateEquiv = DateAdd(DateInterval.Day, lLagDur / MINSINHOUR / ProjectApp.ActiveProject.HoursPerDay, CDate((oPredecessor.From.Finish)))
+                                            ' Worked example: an elapsed lag of 2880 minutes adds
+                                            ' 2 calendar days to the predecessor finish.
+                                            dtPredDateEquiv = DateAdd(DateInterval.Minute, lLagDur, CDate((oPredecessor.From.Finish)))
                                         Else
                                             sPredCalendarName = oPredecessor.From.Calendar
                                             ' A task calendar of "None" means the task follows the
@@ -134,7 +133,7 @@ Partial Public Class InspectScheduleModel
                                 Case PjTaskLinkType.pjFinishToStart
                                     If lLagDur <> 0 Then
                                         If bIsLagFSBased Then
-                                            dtPredDateEquiv = DateAdd(DateInterval.Day, lLagDur / MINSINHOUR / ProjectApp.ActiveProject.HoursPerDay, CDate((oPredecessor.From.Finish)))
+                                            dtPredDateEquiv = DateAdd(DateInterval.Minute, lLagDur, CDate((oPredecessor.From.Finish)))
                                         Else
                                             sPredCalendarName = oPredecessor.From.Calendar
                                             If sPredCalendarName = "None" Then
@@ -160,7 +159,7 @@ Partial Public Class InspectScheduleModel
                                 Case PjTaskLinkType.pjStartToFinish
                                     If lLagDur <> 0 Then
                                         If bIsLagFSBased Then
-                                            dtPredDateEquiv = DateAdd("d", lLagDur / MINSINHOUR / ProjectApp.ActiveProject.HoursPerDay, CDate((oPredecessor.From.Start)))
+                                            dtPredDateEquiv = DateAdd(DateInterval.Minute, lLagDur, CDate((oPredecessor.From.Start)))
                                         Else
                                             sPredCalendarName = oPredecessor.From.Calendar
                                             If sPredCalendarName = "None" Then
@@ -186,7 +185,7 @@ Partial Public Class InspectScheduleModel
                                 Case PjTaskLinkType.pjStartToStart
                                     If lLagDur <> 0 Then
                                         If bIsLagFSBased Then
-                                            dtPredDateEquiv = DateAdd(DateInterval.Day, lLagDur / MINSINHOUR / ProjectApp.ActiveProject.HoursPerDay, CDate((oPredecessor.From.Start)))
+                                            dtPredDateEquiv = DateAdd(DateInterval.Minute, lLagDur, CDate((oPredecessor.From.Start)))
                                         Else
                                             sPredCalendarName = oPredecessor.From.Calendar
                                             If sPredCalendarName = "None" Then
@@ -325,7 +324,7 @@ NextIt:
                         sEvtValue = oTask.GetField(ProjectApp.FieldNameToFieldConstant(EvtFieldName))
                         If InStr(AllowedEVTS, "|" & sEvtValue & "|") > 0 And sEvtValue <> "LOE" Then
                             dLevelOfEffortCount = dLevelOfEffortCount + 1
-                            InsertCurrentTag(EXCLUDE_TAG & check.Tag, oTasks, Nothing)
+                            InsertCurrentTag(EXCLUDE_TAG & check.Tag, Nothing, oTask)
                         End If
                     Next
                 End If
@@ -361,7 +360,7 @@ NextIt:
             check.Score = (check.Goal = "PASS")
 
         Catch ex As Exception
-
+            Throw ex
         End Try
     End Sub
 
