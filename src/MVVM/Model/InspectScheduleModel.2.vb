@@ -78,9 +78,9 @@ Partial Public Class InspectScheduleModel
                                     Exit For
                                 End If
                             Else
-                                ' A predecessor link that is not finish-to-start ends the scan for
-                                ' this task, and any links listed after it are not examined.
-                                Exit For
+                                ' A predecessor link that is not finish-to-start is skipped, and
+                                ' the scan moves on to any links listed after it.
+                                Continue For
                             End If
                         End If
                     Next
