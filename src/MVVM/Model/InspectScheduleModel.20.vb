@@ -121,7 +121,7 @@ Namespace MVVM.Model
                 check.Count = numerator
                 check.Denom = denominator
                 ' Example: 3 failing of 120 counted gives 2.5, so Score is True.
-                check.Percent = Math.Round(((numerator / denominator * 100)), 2)
+                check.Percent = If(denominator = 0, 0, Math.Round(((numerator / denominator * 100)), 2))
                 check.Goal = " <= " & goal
                 ' The goal is inclusive: exactly 5.00 percent still passes.
                 check.Score = CDbl(check.Percent) <= goal
@@ -206,7 +206,7 @@ Namespace MVVM.Model
                 ProjectApp.FilterEdit(FILTERNAME, True, , , , , "", SUMM_SHEET, "equals", "No", "And")
 
                 If UseExclusions Then
-                    ProjectApp.FilterEdit(FILTERNAME, True, , , , , "", ExclusionsFieldName, "contains", check.ExcludeCode, "And")
+                    ProjectApp.FilterEdit(FILTERNAME, True, , , , , "", ExclusionsFieldName, "does not contain", check.ExcludeCode, "And")
                 End If
 
                 ' apply the filter
