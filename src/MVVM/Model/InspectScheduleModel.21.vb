@@ -45,7 +45,7 @@ Partial Public Class InspectScheduleModel
             End If
 
             ProjectApp.FilterEdit(FILTERNAME, True, , , , , "", "Start",
-                    "Is less than or equal to", currDate, "And", , False)
+                    "Is less than", currDate, "And", , False)
             ProjectApp.FilterEdit(FILTERNAME, True, , , , , "", "Actual Start",
                    "equals", "NA", "And", , False)
             'summary = no
@@ -58,7 +58,7 @@ Partial Public Class InspectScheduleModel
                     "does not contain", check.ExcludeCode, "And", , False)
             End If
             ProjectApp.FilterEdit(FILTERNAME, True, , , , , "", "Finish",
-                   "Is less than or equal to", currDate, "And", , False)
+                   "Is less than", currDate, "And", , False)
             ProjectApp.FilterEdit(FILTERNAME, True, , , , , "", "Actual Finish",
                   "equals", "NA", "And", , False)
             ' When the filter cannot be applied, Count, Percent and Score are left untouched.
