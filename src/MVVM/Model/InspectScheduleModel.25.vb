@@ -51,7 +51,7 @@ Partial Public Class InspectScheduleModel
             Dim detailTable As ListObject
             Try
                 detailTable = checkSheet.ListObjects(1)
-            Catch ex As System.IndexOutOfRangeException
+            Catch ex As COMException
                 Throw New Exception($"Sheet '{checkSheet.Name}' does not have a detail table available to output data to.")
             End Try
 
