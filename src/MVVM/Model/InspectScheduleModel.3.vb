@@ -79,10 +79,10 @@ Partial Public Class InspectScheduleModel
                                         '   Calculate depDate based on lag
                                         If lagInTicks <> 0 Then
                                             If isInHours Then
-                                                ' Lag is divided by 60 and by HoursPerDay to get
-                                                ' days. For example, 480 with 8 hours per day adds 1
-                                                ' day.
-                                                depDate = DateAdd(DateInterval.Day, lagInTicks / MINSINHOUR / Me.ProjectApp.ActiveProject.HoursPerDay,
+                                                ' Elapsed lag is in calendar minutes and is added
+                                                ' as minutes. For example, 1440 adds 1 day and 720
+                                                ' adds 12 hours.
+                                                depDate = DateAdd(DateInterval.Minute, lagInTicks,
                                     CDate(dep.From.Finish))
                                             Else    '   In days or weeks, calendar took into acct
                                                 ' A predecessor with no calendar of its own falls
@@ -122,7 +122,7 @@ Partial Public Class InspectScheduleModel
                                     Case MSP.PjTaskLinkType.pjFinishToStart
                                         If lagInTicks <> 0 Then
                                             If isInHours Then
-                                                depDate = DateAdd(DateInterval.Day, lagInTicks / MINSINHOUR / Me.ProjectApp.ActiveProject.HoursPerDay,
+                                                depDate = DateAdd(DateInterval.Minute, lagInTicks,
                                     CDate(dep.From.Finish))
                                             Else
                                                 cal = dep.From.Calendar
@@ -153,7 +153,7 @@ Partial Public Class InspectScheduleModel
                                     Case MSP.PjTaskLinkType.pjStartToFinish
                                         If lagInTicks <> 0 Then
                                             If isInHours Then
-                                                depDate = DateAdd("d", lagInTicks / MINSINHOUR / Me.ProjectApp.ActiveProject.HoursPerDay,
+                                                depDate = DateAdd(DateInterval.Minute, lagInTicks,
                                     CDate(dep.From.Start))
                                             Else
                                                 cal = dep.From.Calendar
@@ -185,7 +185,7 @@ Partial Public Class InspectScheduleModel
                                     Case MSP.PjTaskLinkType.pjStartToStart
                                         If lagInTicks <> 0 Then
                                             If isInHours Then
-                                                depDate = DateAdd(DateInterval.Day, lagInTicks / MINSINHOUR / Me.ProjectApp.ActiveProject.HoursPerDay,
+                                                depDate = DateAdd(DateInterval.Minute, lagInTicks,
                                     CDate(dep.From.Start))
                                             Else    '   obj is in hours, weeks, months, etc
                                                 cal = dep.From.Calendar
