@@ -89,7 +89,7 @@ Partial Public Class InspectScheduleModel
         Dim listTasks As Tasks
         Dim exTask As Task
 
-        Dim bslDateTaskList As String = ""
+        Dim bslDateTaskList As String = "|"
         Dim excludeTasksCnt As Long = 0
         Dim Cnt As Long = 0
 
@@ -159,13 +159,13 @@ Partial Public Class InspectScheduleModel
                             If ProjectApp.DateFormat(exTask.BaselineFinish, ProjectApp.DefaultDateFormat) <> ProjectApp.DateFormat(exTask.GetField(ProjectApp.FieldNameToFieldConstant(EmptyDateFieldName)), ProjectApp.DefaultDateFormat) Then
                                 ' A task already flagged in the start pass is not counted again,
                                 ' so each summary adds at most 1 to the count.
-                                If InStr(bslDateTaskList, exTask.UniqueID & "|") = 0 Then
+                                If InStr(bslDateTaskList, "|" & exTask.UniqueID & "|") = 0 Then
                                     excludeTasksCnt += 1
                                     InsertCurrentTag(check.Tag, Nothing, exTask)
                                 End If
                             End If
                         ElseIf CStr(exTask.BaselineFinish) <> exTask.GetField(ProjectApp.FieldNameToFieldConstant(EmptyDateFieldName)) Then
-                            If InStr(bslDateTaskList, exTask.UniqueID & "|") = 0 Then
+                            If InStr(bslDateTaskList, "|" & exTask.UniqueID & "|") = 0 Then
                                 excludeTasksCnt += 1
                                 InsertCurrentTag(check.Tag, Nothing, exTask)
                             End If
