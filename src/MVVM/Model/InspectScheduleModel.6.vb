@@ -16,6 +16,7 @@ Partial Public Class InspectScheduleModel
 
     Public Sub Check_OBTEREL_DCMACritPath(ByVal check As InspectCheckData)
         Dim showMsgBox As Boolean = False
+        Dim firstTask As Task = Nothing
         Try
             check.Count = "-"
             ' Count and Goal start as "-"/FAIL and CPT_Result as 2, so any early Exit Sub below
@@ -43,7 +44,7 @@ Partial Public Class InspectScheduleModel
                 End If
 
                 ' The milestones are stored here so ResetMilestones can put them back after the
-                ' negative-slack stop and after the test itself.
+                ' negative-slack stop, the no-zero-slack stop and the test itself.
                 Dim milestones As Milestone() = StoreMilestones(tasksFilterMilestones)
                 ReleaseMilestones(tasksFilterMilestones)
                 .CalculateProject()
@@ -98,11 +99,12 @@ Partial Public Class InspectScheduleModel
                 selectedTasks = .ActiveSelection.Tasks
                 If (selectedTasks Is Nothing) Then
                     Core.Message.ShowMessage(New Core.ShowMessageBoxArgs("The DCMA Critical Path check cannot continue since there are no incomplete tasks with 0 Total Slack.", _title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation), ViewWindow)
+                    ResetMilestones(milestones)
+                    .CalculateProject()
                     Exit Sub
                 End If
 
                 'Get the first Task ID
-                Dim firstTask As Task
                 firstTask = selectedTasks.Item(1)
 
                 Dim savDur = firstTask.Duration
@@ -121,6 +123,7 @@ Partial Public Class InspectScheduleModel
                 AddinModule.CurrentInstance.SetCustomDocumentProperty("CPT_Date", Format(.ActiveProject.StatusDate, EXPDATEFMT), MSO.MsoDocProperties.msoPropertyTypeDate)
 
                 firstTask.Duration = savDur
+                showMsgBox = False
 
                 '============================================================================================
                 'Reset the Duration to its original value
@@ -144,10 +147,9 @@ Partial Public Class InspectScheduleModel
             End With
         Catch ex As System.Exception
             If Not ProjectApp Is Nothing And showMsgBox Then
-                ' showMsgBox turns true only after the duration has been lengthened, so this
-                ' rollback runs only then. It subtracts from the task in the active cell, not from
-                ' firstTask.
-                ProjectApp.ActiveCell.Task.Duration -= DaystoMins(600, ProjectApp.ActiveProject.HoursPerDay)
+                ' showMsgBox is true only while the duration is lengthened, so this
+                ' rollback runs only then. It subtracts from firstTask.
+                firstTask.Duration -= DaystoMins(600, ProjectApp.ActiveProject.HoursPerDay)
             End If
             Throw ex
         End Try
