@@ -287,13 +287,11 @@ Namespace MVVM.Model
                 tasks = ProjectApp.ActiveSelection.Tasks
                 If tasks IsNot Nothing Then
                     For Each x As Microsoft.Office.Interop.MSProject.Task In tasks
-                        olevel1 = x.OutlineNumber
-                        ' This is the next sibling's outline number, which bounds the subtree. For
-                        ' example, "3.2" gives "3.3", and a top-level "4" gives "5" because
-                        ' InStrRev returns 0.
-                        olevel2 = Left(olevel1, InStrRev(olevel1, ".")) &
-                                   CStr(CLng(Microsoft.VisualBasic.Right(olevel1,
-                                                                    Len(olevel1) - InStrRev(olevel1, "."))) + 1)
+                        olevel1 = x.OutlineNumber & "."
+                        ' Outline numbers compare as text, so the subtree is bounded by the
+                        ' summary's number followed by "." and by "/", the next character. For
+                        ' example, "3.1" gives "3.1." and "3.1/", which leaves out "3.10".
+                        olevel2 = x.OutlineNumber & "/"
                         ProjectApp.FilterEdit(FILTERNAME, True, True, True,,,
                                                "Outline Number",,
                                                "is greater than", olevel1,, False)
