@@ -617,6 +617,7 @@ Namespace MVVM.Model
                     reportSheet.Range(reportSheet.Cells(i, firstColumn), reportSheet.Cells(i, firstColumn + 1))
 
                 ApplyIntervalColor(colorRange, colorList(colorCounter))
+                Marshal.ReleaseComObject(colorRange)
 
             Next
 
@@ -626,13 +627,15 @@ Namespace MVVM.Model
         ''' TintAndShade 0 keeps the colour exactly as given.
         ''' </summary>
         Private Sub ApplyIntervalColor(colorRange As XlRange, colorValue As Long)
-            With colorRange.Interior
+            Dim colorInterior As Microsoft.Office.Interop.Excel.Interior = colorRange.Interior
+            With colorInterior
                 .Pattern = Microsoft.Office.Interop.Excel.XlPattern.xlPatternSolid
                 .PatternColorIndex = Microsoft.Office.Interop.Excel.XlColorIndex.xlColorIndexAutomatic
                 .Color = colorValue
                 .TintAndShade = 0
                 .PatternTintAndShade = 0
             End With
+            Marshal.ReleaseComObject(colorInterior)
         End Sub
 
     End Class
