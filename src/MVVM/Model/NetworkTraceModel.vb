@@ -254,11 +254,9 @@ Public Class NetworkTraceModel
 
             lCount = oFromTask.PredecessorTasks.Count
 
-            ' If oToTask's ID already appears in the Predecessors text, the result is False
-            ' without any trial link being added.
-            If InStr(oFromTask.Predecessors, oToTask.ID) > 0 _
-                Or Left(oFromTask.Predecessors, Len(Str(oToTask.ID)) + 1) = oToTask.ID & "," _
-                Or Right(oFromTask.Predecessors, Len(Str(oToTask.ID)) + 1) = "," & oToTask.ID Then
+            ' If oToTask is already a direct predecessor of oFromTask (an entry such as "12",
+            ' "12SS" or "12FS+2 days"), the result is False without any trial link being added.
+            If Split(oFromTask.Predecessors, ",").Select(Function(s) New String(s.Trim().TakeWhile(Function(c) Char.IsDigit(c)).ToArray())).Contains(CStr(oToTask.ID)) Then
                 CheckCR = False
             Else
 
@@ -499,11 +497,11 @@ Public Class NetworkTraceModel
     End Sub
 
     Public Sub Output_To_Excel()
+        Dim objExcel As Object = Nothing
         Try
             Dim sExcelRange As String
             Dim sExcelFileName As String
             Dim lCount As Integer
-            Dim objExcel As Object
 
             ViewModel.StatBar("Opening Excel Interface")
             ' Excel is late-bound, so the add-in needs no Excel interop reference.
@@ -614,6 +612,7 @@ Public Class NetworkTraceModel
             ViewModel.StatBar("")
         Catch ex As Exception
             _errorLogger.LogException(ex, False)
+            If objExcel IsNot Nothing Then objExcel.Quit()
         End Try
     End Sub
 
