@@ -500,11 +500,8 @@ Public MustInherit Class Report(Of T)
             Return Result
         Else
             Try
-                ' Strips the directory, then the base name, then the leading separator:
-                ' "C:\plans\a.mpp" becomes "\a.mpp", then "\.mpp", then ".mpp".
-                Dim PriorExtension As String = priorFileText.Replace(Path.GetDirectoryName(priorFileText), "")
-                PriorExtension = PriorExtension.Replace(Path.GetFileNameWithoutExtension(priorFileText), "")
-                PriorExtension = PriorExtension.Substring(1, PriorExtension.Length - 1)
+                ' Takes the extension from the path: "C:\plans\a.mpp" gives ".mpp".
+                Dim PriorExtension As String = Path.GetExtension(priorFileText)
                 ' Lower-casing first means ".MPP" is accepted as well.
                 If PriorExtension.ToLower <> ".mpp" Then
                     Result = ValidationResult.Failure(FailureMessages(FailureTypes.InvalidPriorFileExtension))
