@@ -346,24 +346,26 @@ Namespace MVVM.Model
 
                 ' Duration mirrors LookAheadDuration, and ElapsedDays below is what SetReportData
                 ' adds to the status date.
-                LookAheadInterval = New LookAheadInterval With {
-                    .Name = "TasksNeedingStatus_LookAhead",
-                    .Duration = CUInt(LookAheadDuration),
-                    .DurationUom = SelectedDuration}
-                'Fancy methods of adding TimeSpans with differing units of measure do
-                'not work consistently in VB.NET. Therefore, we will just manually
-                'convert everything to days here.
-                Select Case SelectedDuration
-                    Case "days"
-                        LookAheadInterval.ElapsedDays = LookAheadInterval.Duration
-                    Case "weeks"
-                        ' Example: 3 weeks gives 21 days.
-                        LookAheadInterval.ElapsedDays = CUInt(LookAheadInterval.Duration * 7)
-                    Case "months"
-                        ' Months are counted as 30 days, not calendar months. Example: 2 months
-                        ' gives 60 days.
-                        LookAheadInterval.ElapsedDays = CUInt(LookAheadInterval.Duration * 30)
-                End Select
+                If LookAheadDuration > 0 AndAlso LookAheadDuration <= UInt32.MaxValue Then
+                    LookAheadInterval = New LookAheadInterval With {
+                        .Name = "TasksNeedingStatus_LookAhead",
+                        .Duration = CUInt(LookAheadDuration),
+                        .DurationUom = SelectedDuration}
+                    'Fancy methods of adding TimeSpans with differing units of measure do
+                    'not work consistently in VB.NET. Therefore, we will just manually
+                    'convert everything to days here.
+                    Select Case SelectedDuration
+                        Case "days"
+                            LookAheadInterval.ElapsedDays = LookAheadInterval.Duration
+                        Case "weeks"
+                            ' Example: 3 weeks gives 21 days.
+                            LookAheadInterval.ElapsedDays = CUInt(LookAheadInterval.Duration * 7)
+                        Case "months"
+                            ' Months are counted as 30 days, not calendar months. Example: 2 months
+                            ' gives 60 days.
+                            LookAheadInterval.ElapsedDays = CUInt(LookAheadInterval.Duration * 30)
+                    End Select
+                End If
             End If
 
             If Me.IncludeCustomCols = True Then
