@@ -91,10 +91,9 @@ Namespace MVVM.Model
 
         Private Function ApplyPascalCase(ByVal val As String) As String
             Try
-                ' Split(Nothing) breaks on every whitespace character, so the CrLf made below
-                ' leaves an empty word between \r and \n, and Join writes spaces back: "big\nbox"
-                ' becomes "Big  Box".
-                Dim words() As String = val.Split(Nothing)
+                ' The captured whitespace runs are kept in the array, so Join writes the spaces
+                ' and line breaks back as they were: "big\nbox" becomes "Big\r\nBox".
+                Dim words() As String = Text.RegularExpressions.Regex.Split(val, "(\s+)")
 
                 For i As Integer = 0 To words.Count - 1
                     ' Only selected exclusions are matched, exactly and case-sensitively, and
@@ -114,7 +113,7 @@ Namespace MVVM.Model
                     End If
                 Next
 
-                val = String.Join(" ", words)
+                val = String.Join("", words)
 
                 Return val
             Catch ex As Exception
@@ -138,11 +137,11 @@ Namespace MVVM.Model
 
         Private Function RemoveInvalidWhitespace(ByVal val As String) As String
             ' Non-breaking spaces become ordinary spaces and zero-width spaces are removed before
-            ' trimming.
+            ' trimming. Any other run of spaces or tabs within a line becomes one space.
             val = val.Replace(ChrW(160), " ").Replace(ChrW(8203), "")
             val = val.Trim
-            val = Text.RegularExpressions.Regex.Replace(val, " +", " ")
-            val = Text.RegularExpressions.Regex.Replace(val, "\n+", vbCrLf)
+            val = Text.RegularExpressions.Regex.Replace(val, "[^\S\r\n]+", " ")
+            val = Text.RegularExpressions.Regex.Replace(val, "[\r\n]+", vbCrLf)
             Return val
         End Function
     End Class
