@@ -466,7 +466,11 @@ Public Class VariancesReport
                 Else : t1.Finish = t1.Finish.Date : End If
 
                 'Get current task - preliminary to getting baseline values
-                oTask = ThisProject.Tasks.UniqueID(CInt(t1.UID))
+                If oTask IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oTask)
+                oTask = Nothing
+                Dim rowTasks As MSProject.Tasks = ThisProject.Tasks
+                oTask = rowTasks.UniqueID(CInt(t1.UID))
+                Runtime.InteropServices.Marshal.ReleaseComObject(rowTasks)
 
                 'Set the Baseline Start and Finish values
                 If IncludeBaseline Then
@@ -487,6 +491,7 @@ Public Class VariancesReport
 
                     ' Cleared for each row so a failed lookup cannot leave the previous row's task
                     ' in place.
+                    If oPrior IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oPrior)
                     oPrior = Nothing
 
                     'Set the Prior Start and Finish from either a file or prior fields
@@ -517,6 +522,7 @@ Public Class VariancesReport
                         Else : curPriorFinish = CDate(curPriorFinish).Date : End If
 
                     Catch ex As Exception
+                        If oPrior IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oPrior)
                         oPrior = Nothing
                     End Try
 
@@ -690,6 +696,8 @@ Public Class VariancesReport
                 ' The range runs from the header row down one row per task. For example, a header
                 ' on row 5 with 40 tasks gives rows 5 to 45, keeping the table's current column
                 ' span.
+                If rptRange IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rptRange)
+                rptRange = Nothing
                 rptRange = rptWS.Range(rptWS.Cells(rptTable.Range.Row, rptTable.Range.Column),
                                        rptWS.Cells(rptTable.Range.Row + Data.Tasks.Count,
                                                    rptTable.Range.Column + rptTable.Range.Columns.Count - 1))
