@@ -94,8 +94,8 @@ Public Class AddCommonLinksViewModel
 
     Private Property Tasks As MSProject.Tasks
         Get
-            ' The collection is cached on first use. Only ValidateUID replaces it, with the active
-            ' project's collection at that moment.
+            ' The collection is cached on first use. ValidateUID and LoadCommonLinkList replace it,
+            ' with the active project's collection at that moment.
             If _tasks Is Nothing Then _tasks = ProjectApp.ActiveProject.Tasks
             Return _tasks
         End Get
@@ -282,7 +282,7 @@ Public Class AddCommonLinksViewModel
         End If
 
         ' Unique ID 0 is the project summary task.
-        If input = "0" Then
+        If uid = 0 Then
             result = ValidationResult.Failure("You cannot enter the Project Summary task as a common link.")
             Return result
         End If
@@ -371,10 +371,10 @@ Public Class AddCommonLinksViewModel
         If _settings Is Nothing Then _settings = New AddCommonLinkSettings()
 
         Try
-            ' If Read throws, _settings keeps its previous value and CommonLinkList is not
-            ' replaced.
+            ' If Read throws, _settings is reset, so the list from another profile is not kept.
             _settings = CType(_settings.Read(SettingsFile), AddCommonLinkSettings)
         Catch ex As Exception
+            _settings = New AddCommonLinkSettings()
             Message.ShowMessage(
                 New ShowMessageBoxArgs($"The {_title} utility was not able to load your previously saved settings. Your common link list may not load correctly.", _title, Forms.MessageBoxButtons.OK, Forms.MessageBoxIcon.Error), ViewWindow)
             Return
@@ -398,6 +398,8 @@ Public Class AddCommonLinksViewModel
 
         If links IsNot Nothing Then
             CommonLinkList = links
+            Dim activeTasks As MSProject.Tasks = ProjectApp?.ActiveProject?.Tasks
+            If activeTasks IsNot Nothing Then Tasks = activeTasks
 
             For Each c As AddCommonLinkData In CommonLinkList
                 ' ID and Name are not saved, so they are looked up again in the current plan on
@@ -414,6 +416,9 @@ Public Class AddCommonLinksViewModel
             For i = CommonLinkList.Count - 1 To 0 Step -1
                 If CommonLinkList(i).Selected Then CommonLinkList.RemoveAt(i)
             Next
+
+            SetIsAllSelected()
+            SetButtonsEnabled()
 
             SaveAddCommonLinksSettings()
         Catch ex As Exception
