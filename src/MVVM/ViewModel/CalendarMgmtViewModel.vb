@@ -530,6 +530,8 @@ Public Class CalendarMgmtViewModel
         _messageFilter = New ExcelOleMessageFilter(excelApp)
         _messageFilter.Register()
 
+        Dim previousMonthly As List(Of CalendarDataMonthly) = CalendarMonthly
+        Dim previousWeekly As List(Of CalendarDataWeekly) = CalendarWeekly
         Try
             excelWorkbooks = excelApp.Workbooks
             excelWorkbook = excelWorkbooks.Open(fileName)
@@ -545,10 +547,10 @@ Public Class CalendarMgmtViewModel
 
             End If
 
-            ' A Weekly sheet whose used range spans two rows or fewer counts as absent. The weekly
+            ' A Weekly sheet whose used range spans one row or fewer counts as absent. The weekly
             ' calendar is then set to Nothing and saved that way, replacing any saved weekly data.
             hasWeeklySheet = ExcelHelper.SheetExists(excelWorkbook, WEEKSHEET) AndAlso
-                (excelWorkbook.Sheets(WEEKSHEET).UsedRange.Rows.Count > 2)
+                (excelWorkbook.Sheets(WEEKSHEET).UsedRange.Rows.Count > 1)
 
             excelSheets = excelWorkbook.Sheets
             excelSheet = CType(excelSheets.Item(MONTHSHEET), Excel.Worksheet)
@@ -561,7 +563,7 @@ Public Class CalendarMgmtViewModel
 
             End If
 
-            CalendarMonthly = New List(Of CalendarDataMonthly)
+            Dim monthlyList As New List(Of CalendarDataMonthly)
             With excelSheet
 
                 ' The rows are read again after validation. The sheet is still in the sorted order
@@ -577,29 +579,31 @@ Public Class CalendarMgmtViewModel
                     monthItem.Start = .Cells(monthRow, 2).Value
                     monthItem.Finish = .Cells(monthRow, 3).Value
 
-                    CalendarMonthly.Add(monthItem)
+                    monthlyList.Add(monthItem)
 
                     monthRow += 1
 
                 End While
 
             End With
+            CalendarMonthly = monthlyList
 
             If hasWeeklySheet Then
 
                 excelSheet = excelSheets.Item(WEEKSHEET)
                 result = ValidateWeeklySheetData(excelSheet)
 
-                ' If this fails, CalendarMonthly already holds the new rows in memory, but
-                ' SaveCalendar is not reached, so the settings file keeps the previous calendar.
+                ' If this fails, CalendarMonthly is set back to its previous rows and SaveCalendar
+                ' is not reached, so memory and the settings file keep the previous calendar.
                 If Not result.IsValid Then
 
+                    CalendarMonthly = previousMonthly
                     result.Show(Me.ViewWindow, Me._title)
                     Exit Sub
 
                 End If
 
-                CalendarWeekly = New List(Of CalendarDataWeekly)
+                Dim weeklyList As New List(Of CalendarDataWeekly)
                 With excelSheet
 
                     Dim lastWeeklyRow As Long = .Cells(.Rows.Count, 1).End(Excel.XlDirection.xlUp).Row
@@ -613,13 +617,14 @@ Public Class CalendarMgmtViewModel
                         weekItem.Week = .Cells(weekRow, 2).value
                         weekItem.Start = .Cells(weekRow, 3).value
                         weekItem.Finish = .Cells(weekRow, 4).value
-                        CalendarWeekly.Add(weekItem)
+                        weeklyList.Add(weekItem)
 
                         weekRow += 1
 
                     End While
 
                 End With
+                CalendarWeekly = weeklyList
 
             Else
 
@@ -630,10 +635,13 @@ Public Class CalendarMgmtViewModel
             ' Saves only after both sheets passed validation, so monthly and weekly data are
             ' written together.
             SaveCalendar()
+            CalendarNotLoaded = False
 
             Success = True
 
         Catch ex As Exception
+            CalendarMonthly = previousMonthly
+            CalendarWeekly = previousWeekly
             Dim errLogger As New ErrorLogger(Me.ViewWindow)
             errLogger.LogException(ex, False)
         Finally
