@@ -78,6 +78,7 @@ Public Class ErrorResultsViewModel
     _copyTextTimer.AutoReset = True
     _copyTextTimer.Interval = 2000
     _copyTextTimer.Start()
+    AddHandler viewWindow.Closed, Sub() _copyTextTimer.Dispose()
     OkCommand = New RelayCommand(Sub(obj) Me.CloseFormOk())
     CancelCommand = New RelayCommand(Sub(obj) Me.CloseFormCancel())
     CopyCommand = New RelayCommand(Sub(obj) Me.CopyDataGridToClipboard())
@@ -85,7 +86,7 @@ Public Class ErrorResultsViewModel
     SetupDataGridColumns(displayData)
   End Sub
   ''' <summary>
-  ''' The timer runs from construction and never stops, so this fires every 2000 ms regardless of
+  ''' The timer runs from construction until the window closes, so this fires every 2000 ms regardless of
   ''' copying. A "Copied!" label therefore lasts anywhere from 0 to 2 seconds. System.Timers.Timer
   ''' raises this on a thread-pool thread, not the UI thread.
   ''' </summary>
