@@ -371,9 +371,10 @@ Partial Public Class ExclusionMgmtViewModel : Inherits ObservableObject
     End Sub
     Private Sub SetExclusionsItemsSource(viewIndex As ViewManagerViews)
         ' Exclusions refers to the group's own collection, not a copy. Switching groups clears the
-        ' "All" count mode flag.
+        ' "All" count mode flag and returns to "Any" mode.
         Me.Exclusions = ExclusionGroups(viewIndex)
         IsGetAllSelected = False
+        IsGetAnySelected = True
     End Sub
     Private Sub ToggleAllSelection(value As Boolean)
         For Each item In Me.Exclusions
