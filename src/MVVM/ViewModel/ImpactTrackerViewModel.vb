@@ -347,6 +347,9 @@ Namespace MVVM.ViewModel
                 For Each item As TaskImpactData In list
                     Me.AddUID(item.Uid)
                 Next
+
+                'Save settings
+                SaveTaskImpactSettings()
             End If
 
             ' Clearing the source first makes the grid drop its old rows before it binds to the
@@ -418,8 +421,8 @@ Namespace MVVM.ViewModel
             newTaskImpactData = InitializeItemFromTask(task)
             TaskImpactList.Add(newTaskImpactData)
 
-            ' Only rows that resolve to a task reach this save. A placeholder added afterwards is
-            ' written only by a later save.
+            ' Only rows that resolve to a task reach this save. During a load, placeholders added
+            ' after it are written by the save at the end of LoadTaskImpactList.
             SaveTaskImpactSettings()
 
             ' The input box is cleared only after a successful typed entry. On failure it keeps
@@ -538,7 +541,7 @@ Namespace MVVM.ViewModel
                 currentColumnIndex = 0
                 For Each Value As String In Item.GetAllColumnDisplayValues
 
-                    minWidth = grid.Columns(currentColumnIndex).MinWidth
+                    minWidth = grid.Columns(currentColumnIndex + 1).MinWidth
                     ' Text is measured one point larger than the grid font, so the columns come
                     ' out a little wider than the text itself.
                     currentWidth = Common.MeasureTextWidth(ViewWindow, Value, fontSize + 1)
@@ -547,7 +550,7 @@ Namespace MVVM.ViewModel
                         columnMaxWidths.Add(Math.Max(currentWidth, minWidth))
                     Else
                         columnMaxWidths(currentColumnIndex) = {currentWidth, columnMaxWidths(currentColumnIndex),
-                            grid.Columns(currentColumnIndex).MinWidth}.Max()
+                            grid.Columns(currentColumnIndex + 1).MinWidth}.Max()
                     End If
 
                     currentColumnIndex += 1
@@ -660,6 +663,8 @@ Namespace MVVM.ViewModel
                 For x = TaskImpactList.Count - 1 To 0 Step -1
                     If TaskImpactList(x).Selected Then TaskImpactList.RemoveAt(x)
                 Next
+                SetIsAnySelected()
+                SetIsAllSelected()
 
                 'Save settings
                 SaveTaskImpactSettings()
