@@ -428,9 +428,11 @@ Partial Public Class NavigateTasksViewModel
         End Select
 
         ' Must be set before selecting. UpdateNavigationHistory resets it on the next load and
-        ' skips the history change.
+        ' skips the history change; a failed selection causes no load, so it is reset here.
         _selectingFromNavButton = True
-        Common.SelectTaskUID(Me.NavigationHistory(Me.NavigationPosition), _title, ViewWindow)
+        If Not Common.SelectTaskUID(Me.NavigationHistory(Me.NavigationPosition), _title, ViewWindow) Then
+            _selectingFromNavButton = False
+        End If
     End Sub
 
     ''' <summary>
@@ -547,6 +549,9 @@ Partial Public Class NavigateTasksViewModel
             _selectingFromNavButton = False
             Return
         End If
+
+        'A reload of the task at the current position keeps the history as it is.
+        If NavigationPosition < NavigationHistory.Count AndAlso NavigationHistory(NavigationPosition) = uid Then Return
 
         'Remove any "forward" history if new task selected.
         If (NavigationHistory.Count - 1 > NavigationPosition) Then
@@ -771,7 +776,7 @@ Partial Public Class NavigateTasksViewModel
 
             ' Add more based on the link type and calculate values for the
             ' properties gap and outOfSequence for our navigate task object.
-            ' Also, convert the lag into working days from minutes.
+            ' Elapsed lags are added as clock minutes; other lags go through the task calendar.
             Select Case dep.Type
                 ' Finish-to-finish: the driving finish plus lag is compared with the driven
                 ' finish. The four cases differ only in which two dates they use.
@@ -780,8 +785,8 @@ Partial Public Class NavigateTasksViewModel
                     ' Else branch and uses the driving date unchanged.
                     If vLag Then
                         If depTaskData.HasElapsedLag Then
-                            'Calculate elapsed time addition 1 working day = 24 hours.
-                            vDate = DateAdd(DateInterval.Day, vLag / 60 / parentProject.HoursPerDay, depTask.Finish)
+                            'Elapsed lag is clock time: 1440 minutes = 1 calendar day.
+                            vDate = DateAdd(DateInterval.Minute, vLag, depTask.Finish)
 
                         Else
                             'Use non elapsed or calendar time, base on HPD for the
@@ -813,7 +818,7 @@ Partial Public Class NavigateTasksViewModel
                 Case PjTaskLinkType.pjFinishToStart
                     If vLag Then
                         If depTaskData.HasElapsedLag Then
-                            vDate = DateAdd(DateInterval.Day, vLag / 60 / parentProject.HoursPerDay, depTask.Finish)
+                            vDate = DateAdd(DateInterval.Minute, vLag, depTask.Finish)
                         Else
                             taskCal = depTask.Calendar
                             If taskCal = "None" Then
@@ -834,9 +839,9 @@ Partial Public Class NavigateTasksViewModel
                 Case PjTaskLinkType.pjStartToFinish
                     If vLag Then
                         If depTaskData.HasElapsedLag Then
-                            ' "d" is the same day interval as DateInterval.Day in the other
+                            ' "n" is the same minute interval as DateInterval.Minute in the other
                             ' branches.
-                            vDate = DateAdd("d", vLag / 60 / parentProject.HoursPerDay, depTask.Start)
+                            vDate = DateAdd("n", vLag, depTask.Start)
                         Else
                             taskCal = depTask.Calendar
                             If taskCal = "None" Then
@@ -857,7 +862,7 @@ Partial Public Class NavigateTasksViewModel
                 Case PjTaskLinkType.pjStartToStart
                     If vLag Then
                         If depTaskData.HasElapsedLag Then
-                            vDate = DateAdd(DateInterval.Day, vLag / 60 / parentProject.HoursPerDay, depTask.Start)
+                            vDate = DateAdd(DateInterval.Minute, vLag, depTask.Start)
                         Else
                             taskCal = depTask.Calendar
                             If taskCal = "None" Then
