@@ -143,6 +143,8 @@ Public Class NetworkTraceViewModel
     Private vDeadlines As Object
     Private bFromLoad As Boolean
     Private lCurrCalc As Integer
+    Private prepareDepth As Integer
+    Private ReadOnly prepareLock As New Object
     Private sCurrFilter As String
     Private sCurrSort As String
     Private sArray() As Object
@@ -439,6 +441,7 @@ Public Class NetworkTraceViewModel
 
         Try
 
+            Me.prepare()
             ' The user's filter is saved so the back trace can reapply it at the end.
             sCurrFilter = ProjectApp.ActiveProject.CurrentFilter
             ' Reassigning ProfileName reloads the settings profile when the name has changed, and
@@ -450,8 +453,6 @@ Public Class NetworkTraceViewModel
             If NetworkTraceModel.Verify_Trace_Field = False Then Exit Sub
 
             If Me.Verify_Slack_Trace_Fields = False Then Exit Sub
-
-            Me.prepare()
 
 
             ' A missing list, an empty list or no selected rows all end the run with a warning.
@@ -510,41 +511,46 @@ Public Class NetworkTraceViewModel
                 End If
 
 
-                For Each trace_item As TraceListData In tempTraceList
+                Try
+                    For Each trace_item As TraceListData In tempTraceList
 
-                    StatBar("Trace back Item " & cnt & " of " & tempTraceList.Count)
+                        StatBar("Trace back Item " & cnt & " of " & tempTraceList.Count)
+                        Try
 
-                    ' Each item gets a finish-no-later-than constraint from its target date, and
-                    ' the project is recalculated before TraceBackward reads slack. The constraint
-                    ' is cleared before the next item, so only one traced task is constrained at a
-                    ' time.
+                            ' Each item gets a finish-no-later-than constraint from its target date, and
+                            ' the project is recalculated before TraceBackward reads slack. The constraint
+                            ' is cleared before the next item, so only one traced task is constrained at a
+                            ' time.
+                            If TotalSlackTraceIsChecked = True Then
+
+                                SetConstraints(trace_item.UID, True)
+                                ' The recalculation is explicit because prepare switched calculation to
+                                ' manual.
+                                ProjectApp.CalculateAll()
+
+                            End If
+
+                            NetworkTraceModel.TraceBackward(trace_item.UID, trace_item.EventName, cnt, tempTraceList.Count, AppendIsChecked, TotalSlackTraceIsChecked)
+
+                        Finally
+                            If TotalSlackTraceIsChecked = True Then
+
+                                SetConstraints(trace_item.UID, False)
+
+                            End If
+                        End Try
+                        cnt += 1
+
+                        If NetworkTraceModel.IsStopTrace = True Then Exit For
+
+                    Next
+                Finally
                     If TotalSlackTraceIsChecked = True Then
 
-                        SetConstraints(trace_item.UID, True)
-                        ' The recalculation is explicit because prepare switched calculation to
-                        ' manual.
-                        ProjectApp.CalculateAll()
+                        NetworkTraceModel.Restore_Milestones()
 
                     End If
-
-                    NetworkTraceModel.TraceBackward(trace_item.UID, trace_item.EventName, cnt, tempTraceList.Count, AppendIsChecked, TotalSlackTraceIsChecked)
-
-                    If TotalSlackTraceIsChecked = True Then
-
-                        SetConstraints(trace_item.UID, False)
-
-                    End If
-                    cnt += 1
-
-                    If NetworkTraceModel.IsStopTrace = True Then Exit For
-
-                Next
-
-                If TotalSlackTraceIsChecked = True Then
-
-                    NetworkTraceModel.Restore_Milestones()
-
-                End If
+                End Try
 
                 ' Only a back trace restores the top selection, the saved filter and the ID sort.
                 ProjectApp.SelectBeginning()
@@ -679,7 +685,7 @@ Public Class NetworkTraceViewModel
         Try
             If NetworkTraceModel.Verify_Trace_Field = False Then Exit Sub
 
-            If String.IsNullOrEmpty(StartingUID) Or String.IsNullOrEmpty(EndingUID) Then
+            If StartingUID = 0 Or EndingUID = 0 Then
                 Message.ShowMessage(
                         New ShowMessageBoxArgs(
                             "You must enter a Starting Task ID and an Ending Task ID.",
@@ -1090,25 +1096,34 @@ Public Class NetworkTraceViewModel
     End Sub
     ''' <summary>
     ''' prepare saves the current calculation mode in lCurrCalc and switches to manual. It must be
-    ''' paired with end_prepare, and a second call before end_prepare would overwrite the saved mode
-    ''' with manual.
+    ''' paired with end_prepare, and nested calls keep the mode saved by the outermost call.
     ''' </summary>
     Public Sub prepare()
         Try
-            lCurrCalc = ProjectApp.Calculation
-            ProjectApp.Calculation = MSP.PjCalculation.pjManual
+            SyncLock prepareLock
+                If prepareDepth = 0 Then
+                    lCurrCalc = ProjectApp.Calculation
+                    ProjectApp.Calculation = MSP.PjCalculation.pjManual
+                End If
+                prepareDepth += 1
+            End SyncLock
         Catch ex As Exception
             _errorLogger.LogException(ex, False)
         End Try
     End Sub
 
     ''' <summary>
-    ''' end_prepare restores the saved calculation mode and always turns alerts on, whatever their
-    ''' state was before.
+    ''' end_prepare restores the saved calculation mode when the outermost prepare is closed, and
+    ''' always turns alerts on, whatever their state was before.
     ''' </summary>
     Public Sub end_prepare()
         Try
-            ProjectApp.Calculation = lCurrCalc
+            SyncLock prepareLock
+                If prepareDepth > 0 Then
+                    prepareDepth -= 1
+                    If prepareDepth = 0 Then ProjectApp.Calculation = lCurrCalc
+                End If
+            End SyncLock
             ProjectApp.DisplayAlerts = True
         Catch ex As Exception
             _errorLogger.LogException(ex, False)
