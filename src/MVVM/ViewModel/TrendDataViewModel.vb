@@ -319,17 +319,11 @@ Namespace MVVM.ViewModel
 
             ' Check each viewmodel item to look for trendData with period values greater than or equal to REPORTPERIOD (status Date).
             ' If found, set those as excluded.
-            If IsNumeric(Me.Period) Then
-                Dim reportPeriodLong As Long
+            If IsNumeric(Me.Period.Replace("-W", "")) Then
+                ' Periods are compared by SortKey so weekly and monthly periods share one scale.
+                Dim reportPeriodLong As Long = (New TrendData With {.Period = Me.Period}).SortKey
                 For Each tdvm In TrendDataList
-                    Dim trendPeriodLong As Long
-                    If tdvm.Period.Contains("-W") Then
-                        trendPeriodLong = tdvm.Period.Replace("-W", "")
-                        reportPeriodLong = Period.Replace("-W", "")
-                    Else
-                        trendPeriodLong = tdvm.Period
-                        reportPeriodLong = Me.Period
-                    End If
+                    Dim trendPeriodLong As Long = tdvm.SortKey
                     ' Periods at or after the status period are unchecked and disabled. This runs
                     ' after the saved choices are applied, so it overrides them.
                     ' ToggleAllSelection skips disabled items, so select-all cannot re-check them.
@@ -428,7 +422,7 @@ Namespace MVVM.ViewModel
             'to avoid infinite loop due to ToggleAllSelection
             _allowIsAllToggle = False
             ' An empty list counts as all selected.
-            Me.IsAllSelected = Not Me.TrendDataList.Any(Function(t) Not t.Selected)
+            Me.IsAllSelected = Not Me.TrendDataList.Any(Function(t) t.Enabled AndAlso Not t.Selected)
             _allowIsAllToggle = True
 
         End Sub
