@@ -517,12 +517,12 @@ excelTable As Microsoft.Office.Interop.Excel.ListObject, trendHeaders As List(Of
         ' newest one sits next to the current Finish column. The delta formula relies on that.
         For Each trendData As TrendData In settings.TrendDataList.OrderBy(Function(tf) tf.SortKey)
             ' A snapshot is used only if it is selected, its file still exists, and it is strictly
-            ' earlier than the current report period. A monthly report also skips periods
-            ' containing "-W".
+            ' earlier than the current report period. A monthly report skips weekly ("-W")
+            ' periods and a weekly report skips monthly ones.
             If Not trendData.Selected OrElse
             Not IO.File.Exists(trendData.FullFileName) OrElse
             Not trendData.SortKey < ReportPeriodSortKey OrElse
-            (UseMonthlyTrend AndAlso trendData.Period.Contains("-W")) Then Continue For
+            UseMonthlyTrend = trendData.Period.Contains("-W") Then Continue For
 
             'Set the column header array before continuing.
             Dim trendHeader As String = Path.GetFileNameWithoutExtension(trendData.FullFileName)
