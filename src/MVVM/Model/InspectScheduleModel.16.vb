@@ -90,7 +90,7 @@ Partial Public Class InspectScheduleModel
                 ProjectApp.SelectSheet()
                 usrTasks = ProjectApp.ActiveSelection.Tasks
                 If Not usrTasks Is Nothing Then
-                    InsertCurrentTag(check.Tag, usrTasks)
+                    InsertCurrentTag(EXCLUDE_TAG & check.Tag, usrTasks)
                     check.Excluded = usrTasks.Count
                 End If
             End If
