@@ -336,7 +336,7 @@ NextIt:
             check.Denom = dHasEitherCount
             ' Worked example: 3 flagged tasks out of 40 eligible gives 7.5, which meets the goal
             ' of at most 10.
-            check.Percent = Math.Round(dSuccessorCount / dHasEitherCount * 100, 2)
+            check.Percent = If(dHasEitherCount = 0, 0, Math.Round(dSuccessorCount / dHasEitherCount * 100, 2))
             check.Goal = " <= " & lAllowedPredSuccPcnt
             ' The score is tested on the rounded percentage, so 10.004 rounds to 10 and passes.
             check.Score = (CDbl(check.Percent) <= lAllowedPredSuccPcnt)
