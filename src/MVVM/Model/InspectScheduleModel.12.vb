@@ -154,9 +154,8 @@ Namespace MVVM.Model
                 ' division yields infinity, or NaN when duration is also 0, rather than throwing.
                 check.Percent = Math.Round(duration / _dcmaDivTOT * 100, 2)
                 check.Goal = "  = " & intend
-                ' The second = is a comparison, so Score is True only when Percent is exactly 0. A
-                ' NaN Percent also gives False.
-                check.Score = check.Percent = intend
+                ' The second = is a comparison, so Score is True only when no task is counted.
+                check.Score = duration = intend
 
             Catch ex As Exception
                 Throw ex

@@ -54,7 +54,7 @@ Partial Public Class InspectScheduleModel
             check.Percent = Math.Round(check.Count / check.Denom * 100, 2)
             check.Goal = "  = " & lgoal
             ' The check passes only when no eligible task is missing resources.
-            check.Score = (CDbl(check.Percent) = lgoal)
+            check.Score = (CLng(check.Count) = lgoal)
         Catch ex As Exception
             Throw ex
         End Try

@@ -111,7 +111,7 @@ Partial Public Class InspectScheduleModel
             check.Percent = Math.Round(countTasks / _decmDiv * 100, 2)
             check.Goal = "  = " & goal  ' set project option 
             ' With goal fixed at 0, the check passes only when no tasks are counted.
-            check.Score = (check.Percent = goal)
+            check.Score = (countTasks = goal)
 
         Catch ex As Exception
             Throw ex
@@ -244,7 +244,7 @@ Partial Public Class InspectScheduleModel
             ' For example, 3 counted out of 12 LOE tasks gives 25.
             check.Percent = Math.Round(countTasks / denomTasks * 100, 2)
             check.Goal = "  = " & goal  ' set project option 
-            check.Score = (check.Percent = goal)
+            check.Score = (countTasks = goal)
 
         Catch ex As Exception
             Throw ex

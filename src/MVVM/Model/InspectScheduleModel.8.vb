@@ -263,9 +263,9 @@ Namespace MVVM.Model
                 End If
 
                 check.Goal = " = " & target
-                ' The score passes only when the rounded percentage is exactly 0. For example, 2
-                ' leads in 200 links gives 1 and fails.
-                check.Score = (check.Percent = target)
+                ' The score passes only when no lead is counted. For example, 1 lead in 30000
+                ' links rounds to 0.00 but still fails.
+                check.Score = (dcmaDIV = target)
 
             Catch ex As Exception
                 Throw ex
