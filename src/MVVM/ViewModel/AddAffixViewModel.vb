@@ -458,6 +458,8 @@ Namespace MVVM.ViewModel
                 For i As Integer = AffixList(switch).Count - 1 To 0 Step -1
                     If AffixList(switch).Item(i).Selected Then AffixList(switch).RemoveAt(i)
                 Next
+                SetIsAllSelected(switch)
+                SetButtonsEnabled(switch)
                 SaveAddAffixSettings()
             Catch ex As Exception
                 Dim logger As ErrorLogger = New ErrorLogger(ViewWindow)
