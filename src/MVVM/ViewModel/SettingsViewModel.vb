@@ -820,67 +820,68 @@ Public Class SettingsViewModel
 	Private Sub ExportProfile()
 
 		Dim exportFileName As String
-		Dim exportDialog As New SaveFileDialog()
+		Using exportDialog As New SaveFileDialog()
 
-		' Set properties for the dialog
-		exportDialog.Title = "Save Export Profile As"
-		exportDialog.Filter = "ZIP Files (*.zip)|*.zip"
-		exportDialog.FileName = ProfileName & ".zip"
-		exportDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
+			' Set properties for the dialog
+			exportDialog.Title = "Save Export Profile As"
+			exportDialog.Filter = "ZIP Files (*.zip)|*.zip"
+			exportDialog.FileName = ProfileName & ".zip"
+			exportDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
 
-		' Show the dialog and get the result
-		If exportDialog.ShowDialog() = DialogResult.OK Then
+			' Show the dialog and get the result
+			If exportDialog.ShowDialog() = DialogResult.OK Then
 
-			' Get the selected file name
-			exportFileName = exportDialog.FileName
+				' Get the selected file name
+				exportFileName = exportDialog.FileName
 
-			If Not exportFileName.EndsWith(".zip") Then
-				exportFileName = exportFileName & ".zip"
-			End If
-			Dim methodResultValidator As Core.ValidationResult
-			Dim settingsProfileDir As String
-			Dim profileFolder As String
-
-			Try
-
-				' ZipFile.Open in Create mode fails when the file already exists, so any existing
-				' target is deleted first. If that delete fails, the export stops before writing.
-				methodResultValidator = Common.DeleteFile(exportFileName)
-
-				If Not methodResultValidator.IsValid Then
-					methodResultValidator.Message = methodResultValidator.Message & vbCrLf & vbCrLf &
-									 "Please try exporting with a different filename or to a different directory."
-					methodResultValidator.Show(ViewWindow, TITLE)
-					Exit Sub
+				If Not exportFileName.EndsWith(".zip") Then
+					exportFileName = exportFileName & ".zip"
 				End If
+				Dim methodResultValidator As Core.ValidationResult
+				Dim settingsProfileDir As String
+				Dim profileFolder As String
 
-				Using archive As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(exportFileName, IO.Compression.ZipArchiveMode.Create)
-					If IO.File.Exists(SettingsFile.FullName) Then
-						' The saved file on disk is exported, not edits still pending in the
-						' window. The "Settings" prefix is what ValidateProfileZip and
-						' ImportProfile look for.
-						archive.CreateEntryFromFile(SettingsFile.FullName, "Settings" & IO.Path.DirectorySeparatorChar & IO.Path.GetFileName(SettingsFile.FullName))
-					End If
-					settingsProfileDir = IO.Path.Combine(Common.AppDataBasePath, ProfileName)
-					profileFolder = IO.Path.GetFileName(settingsProfileDir.TrimEnd(IO.Path.DirectorySeparatorChar))
-					If IO.Directory.Exists(settingsProfileDir) Then
-						' Only top-level .xml files of the per-profile folder are included, with
-						' the extension compared case-insensitively. Subfolders are not.
-						For Each singleFile In IO.Directory.GetFiles(settingsProfileDir).Where(Function(t) IO.Path.GetExtension(t).ToLower = ".xml")
-							' Entries are stored under the profile's folder name, so import
-							' recreates that folder beside the Settings folder.
-							Dim zipEntryPath As String = IO.Path.Combine(profileFolder, IO.Path.GetFileName(singleFile))
-							archive.CreateEntryFromFile(singleFile, zipEntryPath)
-						Next
-					End If
-				End Using
-				Core.Message.ShowMessage(New Core.ShowMessageBoxArgs("Profile exported successfully!", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Information), ViewWindow)
+				Try
 
-			Catch ex As Exception
-				Dim errHandler As New Core.ErrorLogger(ViewWindow)
-				errHandler.LogException(ex, False)
-			End Try
-		End If
+					' ZipFile.Open in Create mode fails when the file already exists, so any existing
+					' target is deleted first. If that delete fails, the export stops before writing.
+					methodResultValidator = Common.DeleteFile(exportFileName)
+
+					If Not methodResultValidator.IsValid Then
+						methodResultValidator.Message = methodResultValidator.Message & vbCrLf & vbCrLf &
+										 "Please try exporting with a different filename or to a different directory."
+						methodResultValidator.Show(ViewWindow, TITLE)
+						Exit Sub
+					End If
+
+					Using archive As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(exportFileName, IO.Compression.ZipArchiveMode.Create)
+						If IO.File.Exists(SettingsFile.FullName) Then
+							' The saved file on disk is exported, not edits still pending in the
+							' window. The "Settings" prefix is what ValidateProfileZip and
+							' ImportProfile look for.
+							archive.CreateEntryFromFile(SettingsFile.FullName, "Settings" & IO.Path.DirectorySeparatorChar & IO.Path.GetFileName(SettingsFile.FullName))
+						End If
+						settingsProfileDir = IO.Path.Combine(Common.AppDataBasePath, ProfileName)
+						profileFolder = IO.Path.GetFileName(settingsProfileDir.TrimEnd(IO.Path.DirectorySeparatorChar))
+						If IO.Directory.Exists(settingsProfileDir) Then
+							' Only top-level .xml files of the per-profile folder are included, with
+							' the extension compared case-insensitively. Subfolders are not.
+							For Each singleFile In IO.Directory.GetFiles(settingsProfileDir).Where(Function(t) IO.Path.GetExtension(t).ToLower = ".xml")
+								' Entries are stored under the profile's folder name, so import
+								' recreates that folder beside the Settings folder.
+								Dim zipEntryPath As String = IO.Path.Combine(profileFolder, IO.Path.GetFileName(singleFile))
+								archive.CreateEntryFromFile(singleFile, zipEntryPath)
+							Next
+						End If
+					End Using
+					Core.Message.ShowMessage(New Core.ShowMessageBoxArgs("Profile exported successfully!", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Information), ViewWindow)
+
+				Catch ex As Exception
+					Dim errHandler As New Core.ErrorLogger(ViewWindow)
+					errHandler.LogException(ex, False)
+				End Try
+			End If
+		End Using
 	End Sub
 
 	''' <summary>
