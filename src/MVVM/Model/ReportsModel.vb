@@ -545,22 +545,23 @@ Namespace MVVM.Model
 
             'don't show prompt when prior file is opened
             AddinModule.CurrentInstance.SetProfileOnWindowActivate = False
+            Try
+                ' The prior file is opened read-only.
+                Dim openResult As Boolean = _projectApp.FileOpenEx(Settings.PriorFileText, True)
 
-            ' The prior file is opened read-only.
-            Dim openResult As Boolean = _projectApp.FileOpenEx(Settings.PriorFileText, True)
-
-            If openResult Then
-                For Each proj As MSP.Project In _projectApp.Projects
-                    ' The match is an exact string comparison with the stored path. If no open
-                    ' project matches, Nothing is returned even though the open succeeded.
-                    If proj.FullName = Settings.PriorFileText Then
-                        priorFile = proj
-                    End If
-                Next
-            End If
-
-            'return the setting back to how it was before calling this method
-            AddinModule.CurrentInstance.SetProfileOnWindowActivate = True
+                If openResult Then
+                    For Each proj As MSP.Project In _projectApp.Projects
+                        ' The match is an exact string comparison with the stored path. If no open
+                        ' project matches, Nothing is returned even though the open succeeded.
+                        If proj.FullName = Settings.PriorFileText Then
+                            priorFile = proj
+                        End If
+                    Next
+                End If
+            Finally
+                'return the setting back to how it was before calling this method
+                AddinModule.CurrentInstance.SetProfileOnWindowActivate = True
+            End Try
 
             Return priorFile
         End Function
