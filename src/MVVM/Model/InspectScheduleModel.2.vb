@@ -6,7 +6,7 @@ Namespace MVVM.Model
 Partial Public Class InspectScheduleModel
 
     '==OPDECs==
-#Region "ZZ_SNET1WK_REQ"
+#Region "Check OBTEREL SNET1WK"
     ''' <summary>
     ''' Counts non-summary SNET tasks whose constraint date falls within one working week of a
     ''' finish-to-start predecessor's finish. If SafeFilter fails, the method exits and leaves Count
@@ -105,7 +105,7 @@ Partial Public Class InspectScheduleModel
     End Sub
 #End Region
 
-#Region "OPDEC ZZ-MULZTIZZZ-COMODEZ-SNET1WK - WWO REQ"
+#Region "Check OBTEREL ConsecConst"
     ''' <summary>
     ''' Counts non-summary constrained tasks that have at least one successor which is also
     ''' constrained (anything other than ASAP).
@@ -180,7 +180,7 @@ Partial Public Class InspectScheduleModel
     End Sub
 #End Region
 
-#Region "OPDEC ZZ-SNETPUSH-QAOONLY-WORKLOAD - CONCC NETWORK - AFCC REQ"
+#Region "Check OBTEREL SNETPush"
     ''' <summary>
     ''' Counts non-summary SNET tasks whose current start is later than their constraint date.
     ''' </summary>
@@ -244,7 +244,7 @@ Partial Public Class InspectScheduleModel
 
 #End Region
 
-#Region "OPDEC ZZ-UNMANZCHED-COMOONE-FABONLY-WWO-CONCC REQ"
+#Region "Check OBTEREL ManSched"
     ''' <summary>
     ''' Counts all manually scheduled tasks. Unlike the first three checks, it resets Count before
     ''' filtering and restores the All Tasks filter afterwards.
@@ -291,7 +291,7 @@ Partial Public Class InspectScheduleModel
     End Sub
 #End Region
 
-#Region "OPDEC ZZ-UNMULTICAL - FABONLY - WWO - CONCC REQ"
+#Region "Check OBTEREL MultiCals"
     ''' <summary>
     ''' Counts tasks that have a task calendar set to something other than the project calendar.
     ''' </summary>
