@@ -34,9 +34,9 @@ Public Class ValidationResult
 	''' DialogResult and MessageBoxResult use the same numbers for None, Yes and No.
 	''' </summary>
 	Public Function WarnUserAndGetResult(ByVal viewWindow As Window, ByVal windowTitle As String) As MessageBoxResult
-		Dim sbmba As New ShowMessageBoxArgs(Message, windowTitle, Windows.Forms.MessageBoxButtons.YesNo, Windows.Forms.MessageBoxIcon.Warning)
-		Core.Message.ShowMessage(sbmba, viewWindow)
-		Return sbmba.Result
+		Dim messageArgs As New ShowMessageBoxArgs(Message, windowTitle, Windows.Forms.MessageBoxButtons.YesNo, Windows.Forms.MessageBoxIcon.Warning)
+		Core.Message.ShowMessage(messageArgs, viewWindow)
+		Return messageArgs.Result
 	End Function
 End Class
 End Namespace

@@ -398,7 +398,7 @@ Public Class BeiReport
             }
 
             Dim chartEndRow As Long
-            Dim chatStartRow As Long
+            Dim chartLastRow As Long
 
             ' summaryTableLists, arrayList and chartList share one index order, taken from
             ' tableNameList and chartNameList.
@@ -433,13 +433,13 @@ Public Class BeiReport
                         ' Trend Data
 
 
-                        chatStartRow = arrayList(i).GetLength(0)
+                        chartLastRow = arrayList(i).GetLength(0)
                         For j = 0 To arrayList(i).GetLength(0) - 1
                             ' Index 8 is the ninth mapped column, BeiForecastCount, which is only
                             ' numeric for future periods. The first such row marks where the
                             ' forecast begins.
                             If IsNumeric(arrayList(i)(j, 8)) Then
-                                chatStartRow = j
+                                chartLastRow = j
                                 Exit For
                             End If
                         Next
@@ -449,7 +449,7 @@ Public Class BeiReport
                         ' For example, header row 5 and j = 3 give row 8, while the forecast
                         ' starts on row 9. If no row is numeric, the row count is kept and
                         ' this resolves to the last data row.
-                        chatStartRow = refreshRange.Row + chatStartRow
+                        chartLastRow = refreshRange.Row + chartLastRow
                         ' This is the last data row. For example, header row 5 with 12 rows gives
                         ' row 17.
                         chartEndRow = refreshRange.Row + arrayList(i).GetLength(0)
@@ -460,7 +460,7 @@ Public Class BeiReport
                     ' every row. chartEndRow is set only on the i = 0 pass, so the trend table
                     ' must stay first in tableNameList.
                     If i = 0 Then
-                        ExcelHelper.ExtendChartSeriesToRow(reportSheet, chartList(i), chatStartRow)
+                        ExcelHelper.ExtendChartSeriesToRow(reportSheet, chartList(i), chartLastRow)
                     Else
                         ExcelHelper.ExtendChartSeriesToRow(reportSheet, chartList(i), chartEndRow)
                     End If

@@ -717,7 +717,7 @@ Namespace MVVM.Model
         Private Sub SetCurrentDetailData(projected As List(Of ProjectedTaskData), projectedCurrent As List(Of ReportTaskData))
             Me.Data.CurrDetail = New List(Of CeiDetailData)
 
-            Dim geip As CeiDetailData
+            Dim detail As CeiDetailData
             Dim currTaskData As ReportTaskData
             ' Custom values are taken in CustomSortID order.
             Dim additionalProjFieldData As List(Of ProjFieldData) = If(IncludeCustomCols, Me.RightCustomCols.OrderBy(Function(t) t.CustomSortID).ToList(), Nothing)
@@ -726,7 +726,7 @@ Namespace MVVM.Model
                 If currTaskData Is Nothing Then
                     ' A projected task with no match in the current list still gets a row, with ID
                     ' -1 and no current dates, and it counts as a miss.
-                    geip = New CeiDetailData With {
+                    detail = New CeiDetailData With {
                         .UID = p.UID,
                         .ID = -1,
                         .Name = "Task not found in current schedule.",
@@ -738,7 +738,7 @@ Namespace MVVM.Model
                         .PriorFileFinish = p.Finish
                     }
                 Else
-                    geip = New CeiDetailData With {
+                    detail = New CeiDetailData With {
                             .UID = currTaskData.UID,
                             .ID = currTaskData.ID,
                             .Name = currTaskData.Name,
@@ -751,9 +751,9 @@ Namespace MVVM.Model
                         }
                 End If
                 If IncludeCustomCols Then
-                    geip.SetAdditionalProperties(Me.ThisProject, additionalProjFieldData)
+                    detail.SetAdditionalProperties(Me.ThisProject, additionalProjFieldData)
                 End If
-                Me.Data.CurrDetail.Add(geip)
+                Me.Data.CurrDetail.Add(detail)
             Next
         End Sub
 
@@ -772,9 +772,9 @@ Namespace MVVM.Model
             If Me.IncludeCustomCols AndAlso Me.RightCustomCols IsNot Nothing AndAlso Me.RightCustomCols.Count > 0 AndAlso Me.Data.NextDetail IsNot Nothing Then
                 msp_Tasks = Me.ThisProject.Tasks
                 Dim additionalProjFieldData As List(Of ProjFieldData) = Me.RightCustomCols.OrderBy(Function(t) t.CustomSortID).ToList()
-                For Each geip As ReportTaskData In Me.Data.NextDetail
-                    msp_Task = msp_Tasks.UniqueID(geip.UID)
-                    geip.SetCustomColumnData(msp_Task, additionalProjFieldData)
+                For Each nextDetail As ReportTaskData In Me.Data.NextDetail
+                    msp_Task = msp_Tasks.UniqueID(nextDetail.UID)
+                    nextDetail.SetCustomColumnData(msp_Task, additionalProjFieldData)
                 Next
             End If
 

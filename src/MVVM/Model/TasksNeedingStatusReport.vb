@@ -662,9 +662,9 @@ Namespace MVVM.Model
                         lastRangeRow = inputsDelRange.Row + inputsDelRange.Rows.Count - 1
                         ' The last row of the input block is used as the formatting source, and
                         ' DataRange repeats it down one row per task.
-                        Dim faKeeRange As Excel.Range = .Range(.Cells(lastRangeRow, inputsDelRange.Column), .Cells(lastRangeRow, inputsDelRange.Column + inputsDelRange.Columns.Count - 1))
+                        Dim formatSourceRange As Excel.Range = .Range(.Cells(lastRangeRow, inputsDelRange.Column), .Cells(lastRangeRow, inputsDelRange.Column + inputsDelRange.Columns.Count - 1))
                         DataRange = .Range(.Cells(lastRangeRow, inputsDelRange.Column), .Cells(lastRangeRow + Me.Data.Tasks.Count - 1, inputsDelRange.Column + inputsDelRange.Columns.Count - 1))
-                        PaintFormatting(faKeeRange, DataRange)
+                        PaintFormatting(formatSourceRange, DataRange)
                     End With
                 End If
                 ' The table is resized only after the input block has been moved out of the way.

@@ -243,7 +243,7 @@ Public Class AddCommonLinksViewModel
     End Sub
 
     Private Sub LoadSettings()
-        ReadAddCommonkLinkSettings()
+        ReadAddCommonLinkSettings()
         LoadCommonLinkList(_settings?.CommonLinkList)
     End Sub
 
@@ -367,7 +367,7 @@ Public Class AddCommonLinksViewModel
         End Try
     End Sub
 
-    Private Sub ReadAddCommonkLinkSettings()
+    Private Sub ReadAddCommonLinkSettings()
         If _settings Is Nothing Then _settings = New AddCommonLinkSettings()
 
         Try

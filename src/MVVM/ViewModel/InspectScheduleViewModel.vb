@@ -437,11 +437,11 @@ Public Class InspectScheduleViewModel
         ' The counter runs on across all three groups, so every check gets a distinct Tag from "B"
         ' (check 1) to "BC" (check 54). FilterForCheck passes this Tag to Model.ViewCheckResult,
         ' so inserting or reordering a check shifts the Tag of every later check.
-        Dim ncn As Integer = 1
+        Dim tagNumber As Integer = 1
         For Each check In groupChecks
 
-            check.Tag = ColumnLetter(ncn)
-            ncn += 1
+            check.Tag = ColumnLetter(tagNumber)
+            tagNumber += 1
 
         Next
 
@@ -473,8 +473,8 @@ Public Class InspectScheduleViewModel
 
         For Each check In groupChecks
 
-            check.Tag = ColumnLetter(ncn)
-            ncn += 1
+            check.Tag = ColumnLetter(tagNumber)
+            tagNumber += 1
 
         Next
 
@@ -520,8 +520,8 @@ Public Class InspectScheduleViewModel
 
         For Each check In groupChecks
 
-            check.Tag = ColumnLetter(ncn)
-            ncn += 1
+            check.Tag = ColumnLetter(tagNumber)
+            tagNumber += 1
 
         Next
 
