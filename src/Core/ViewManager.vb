@@ -105,9 +105,9 @@ Public Class ViewManager
 						wind.Activate()
 					End Sub, DispatcherPriority.ApplicationIdle)
 			Else
-				' Views numbered 7 to 10 pass the view value to their constructor, and all others
-				' use the parameterless constructor.
-				If view >= 7 AndAlso view <= 10 Then ViewsToWindows(view).Window = DirectCast(Activator.CreateInstance(viewType, view), Window) Else ViewsToWindows(view).Window = DirectCast(Activator.CreateInstance(viewType), Window)
+				' The four Inspect Schedule views pass the view value to their constructor, and all
+				' others use the parameterless constructor.
+				If view >= ViewManagerViews.InspectScheduleView_All AndAlso view <= ViewManagerViews.InspectScheduleView_OBTEREL Then ViewsToWindows(view).Window = DirectCast(Activator.CreateInstance(viewType, view), Window) Else ViewsToWindows(view).Window = DirectCast(Activator.CreateInstance(viewType), Window)
 				' The window's constructor can set this flag to abort. The flag is cleared here so
 				' the next request shows normally.
 				If CancelWindowShow Then
