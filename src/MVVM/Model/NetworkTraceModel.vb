@@ -117,17 +117,17 @@ Public Class NetworkTraceModel
             ' Applying an empty-text formula blanks the field on every task in one call. The
             ' attribute is then set back to None so SetField can write values again.
             ProjectApp.CustomFieldSetFormula(lTraceFieldID, """""")
-            ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeFormula, xlInsideVertical, False, False)
-            ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, xlEdgeRight, False, False)
+            ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeFormula, MSProject.PjSummaryCalc.pjCalcFormula, False, False)
+            ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, MSProject.PjSummaryCalc.pjCalcNone, False, False)
 
             If includeSlackFields Then
                 ProjectApp.CustomFieldSetFormula(lDurationFieldID, """""")
-                ProjectApp.CustomFieldProperties(lDurationFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeFormula, xlInsideVertical, False, False)
-                ProjectApp.CustomFieldProperties(lDurationFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, xlEdgeRight, False, False)
+                ProjectApp.CustomFieldProperties(lDurationFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeFormula, MSProject.PjSummaryCalc.pjCalcFormula, False, False)
+                ProjectApp.CustomFieldProperties(lDurationFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, MSProject.PjSummaryCalc.pjCalcNone, False, False)
 
                 ProjectApp.CustomFieldSetFormula(lSecondaryFieldID, """""")
-                ProjectApp.CustomFieldProperties(lSecondaryFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeFormula, xlInsideVertical, False, False)
-                ProjectApp.CustomFieldProperties(lSecondaryFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, xlEdgeRight, False, False)
+                ProjectApp.CustomFieldProperties(lSecondaryFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeFormula, MSProject.PjSummaryCalc.pjCalcFormula, False, False)
+                ProjectApp.CustomFieldProperties(lSecondaryFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, MSProject.PjSummaryCalc.pjCalcNone, False, False)
             End If
         Catch ex As Exception
             _errorLogger.LogException(ex, False)
@@ -442,8 +442,8 @@ Public Class NetworkTraceModel
                     ' The field is blanked first so the "<> sViewMode" test below sees only tags
                     ' from this trace.
                     ProjectApp.CustomFieldSetFormula(lTraceFieldID, """""")
-                    ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeFormula, xlInsideVertical, False, False)
-                    ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, xlEdgeRight, False, False)
+                    ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeFormula, MSProject.PjSummaryCalc.pjCalcFormula, False, False)
+                    ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, MSProject.PjSummaryCalc.pjCalcNone, False, False)
 
                     oFoward.SetField(lTraceFieldID, sViewMode)
                     oReverse.SetField(lTraceFieldID, sViewMode)
@@ -879,7 +879,7 @@ Public Class NetworkTraceModel
                 lTraceFieldID = ProjectApp.FieldNameToFieldConstant(sTraceField)
                 ' Setting the attribute back to None lets CheckCR-driven traces write into the
                 ' field with SetField.
-                ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, xlEdgeRight, False, False)
+                ProjectApp.CustomFieldProperties(lTraceFieldID, MSProject.PjCustomFieldAttribute.pjFieldAttributeNone, MSProject.PjSummaryCalc.pjCalcNone, False, False)
                 Verify_Trace_Field = True
             End If
         Catch ex As Exception
