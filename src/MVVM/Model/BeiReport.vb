@@ -299,8 +299,7 @@ Public Class BeiReport
                         ' HTI covers this period only. For example, 8 on time of 10 planned gives
                         ' 0.8. Future periods always get 0.
                         bei.HTI = If(isFuturePeriod OrElse bei.HitPlanCount = 0, 0, CSng(bei.HitHitCount) / bei.HitPlanCount)
-                        Dim trend As BeiTrendData = bei
-                        Me.Data.Trend.Add(trend)
+                        Me.Data.Trend.Add(bei)
 
                         If Not isFuturePeriod Then
                             For Each hitTask As ReportTaskData In hitList2

@@ -321,7 +321,7 @@ Partial Public Class InspectScheduleModel
                         If IsDate(currentTask.BaselineStart) Then
                             'this expects the text value to match the default date format in MP.  If not matching, then
                             'the text must have changed for the baseline data from a previous date formatted text value.
-                            If currentTask.BaselineStartText <> CType(ProjectApp, _MSProject).DateFormat(currentTask.BaselineStart, CType(ProjectApp, _MSProject).DefaultDateFormat) Then
+                            If currentTask.BaselineStartText <> ProjectApp.DateFormat(currentTask.BaselineStart, ProjectApp.DefaultDateFormat) Then
                                 tCount += 1
                                 InsertCurrentTag(check.Tag, , currentTask)
                                 ' Continue For skips the finish checks, so a task already flagged
@@ -335,7 +335,7 @@ Partial Public Class InspectScheduleModel
                         End If
 
                         If IsDate(currentTask.BaselineFinish) Then
-                            If currentTask.BaselineFinishText <> CType(ProjectApp, _MSProject).DateFormat(currentTask.BaselineFinish, CType(ProjectApp, _MSProject).DefaultDateFormat) Then
+                            If currentTask.BaselineFinishText <> ProjectApp.DateFormat(currentTask.BaselineFinish, ProjectApp.DefaultDateFormat) Then
                                 tCount += 1
                                 InsertCurrentTag(check.Tag, , currentTask)
                             End If

@@ -128,7 +128,6 @@ Partial Class InspectScheduleModel
                             ' check's exclude code. The field is read from the prior-schedule
                             ' task.
                             If Not UseExclusions OrElse (UseExclusions And InStr(tskMatch.GetField(ProjectApp.FieldNameToFieldConstant(ExclusionsFieldName)), check.ExcludeCode) = 0) Then
-                                Dim lngITLUid As Long = tskMatch.UniqueID
                                 lngCount = lngCount + 1
                                 ' The tag goes on the current-schedule task with the same
                                 ' UniqueID. That lookup always succeeds because this UniqueID was
@@ -196,7 +195,6 @@ Partial Class InspectScheduleModel
                                 ' Tasks whose text field already holds the check tag are neither
                                 ' counted nor excluded.
                                 If (Not UseExclusions OrElse (UseExclusions AndAlso InStr(tskMatch.GetField(ProjectApp.FieldNameToFieldConstant(ExclusionsFieldName)), check.ExcludeCode) = 0)) And InStr(tskMatch.GetField(ProjectApp.FieldNameToFieldConstant(EmptyTextFieldName)), check.Tag) = 0 Then
-                                    Dim lngITLUid As Long = tskMatch.UniqueID
                                     lngCount = lngCount + 1
                                     InsertCurrentTag(check.Tag, Nothing, _imsCurr.Tasks.UniqueID(tskMatch.UniqueID))
                                     _savedRunData.RidingStatusList.Add(New RidingStatusExportData With {.ID = tskMatch.ID, .UID = tskMatch.UniqueID, .IssueType = "Finish", .CurrentForecast = _imsCurr.Tasks.UniqueID(tskMatch.UniqueID).Finish,

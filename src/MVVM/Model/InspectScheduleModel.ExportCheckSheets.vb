@@ -42,9 +42,9 @@ Partial Public Class InspectScheduleModel
 
         ' Selecting the whole sheet makes ActiveSelection hold exactly the tasks the check's view
         ' shows, so the selection depends on ViewCheckResult running first.
-        DirectCast(ProjectApp, _MSProject).SelectSheet()
+        ProjectApp.SelectSheet()
 
-        Dim selectedTasks As Tasks = DirectCast(ProjectApp, _MSProject).ActiveSelection?.Tasks
+        Dim selectedTasks As Tasks = ProjectApp.ActiveSelection?.Tasks
         If (selectedTasks IsNot Nothing) AndAlso selectedTasks.Count > 0 Then
 
             '.  Find the detail table
@@ -80,7 +80,7 @@ Partial Public Class InspectScheduleModel
                                              Select pair.Key).First
                         Else
                             'The FieldName is stored in the detailTable's "Custom #" header
-                            headerFieldID = DirectCast(ProjectApp, _MSProject).FieldNameToFieldConstant(headerText)
+                            headerFieldID = ProjectApp.FieldNameToFieldConstant(headerText)
                         End If
 
                     Catch ex As Exception
@@ -183,7 +183,7 @@ Partial Public Class InspectScheduleModel
                     fieldDisplayName = Common.GetFieldDisplayText(ProjectApp, fieldID)
 
                     If String.IsNullOrEmpty(fieldDisplayName) Then
-                        fieldDisplayName = DirectCast(ProjectApp, _MSProject).FieldConstantToFieldName(fieldID)
+                        fieldDisplayName = ProjectApp.FieldConstantToFieldName(fieldID)
                     Else
                         ' Strips the parentheses and the space before them. For example, "Text1
                         ' (Owner)" becomes "Text1Owner".
@@ -311,11 +311,11 @@ Partial Public Class InspectScheduleModel
                     summaryRange.Value = _savedRunData.PriorFileName
                     Return
                 Case "Status Date"
-                    summaryRange.Value = DirectCast(ProjectApp, _MSProject).ActiveProject.StatusDate
+                    summaryRange.Value = ProjectApp.ActiveProject.StatusDate
                     summaryRange.NumberFormat = "m/d/yyyy"
                     Return
                 Case "Default Calendar"
-                    summaryRange.Value = DirectCast(ProjectApp, _MSProject).ActiveProject.Calendar.Name
+                    summaryRange.Value = ProjectApp.ActiveProject.Calendar.Name
                     Return
             End Select
         End If
@@ -353,7 +353,7 @@ Partial Public Class InspectScheduleModel
             ProjectApp = projectApplication
             ' The active project is captured once here, so later exports use this project even if
             ' another becomes active.
-            ThisProject = DirectCast(projectApplication, _MSProject).ActiveProject
+            ThisProject = projectApplication.ActiveProject
         End Sub
 
         Public Sub ExportCritPathTestData(ByVal checkSheet As Worksheet, ByVal check As InspectCheckData)

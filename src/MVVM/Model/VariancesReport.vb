@@ -753,9 +753,7 @@ Public Class VariancesReport
             Not IsDate(compareDate) Then Return Nothing
         Dim curDateBase As Date = currentDate
         Dim compareDateBase As Date = compareDate
-        Dim varianceDays As Double = (curDateBase - compareDateBase).TotalDays
-
-        Return varianceDays
+        Return (curDateBase - compareDateBase).TotalDays
     End Function
 
 End Class 'VariancesReport

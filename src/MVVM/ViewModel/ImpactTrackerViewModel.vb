@@ -251,7 +251,7 @@ Namespace MVVM.ViewModel
         ''' PropertyChanged it raises happen off the UI thread.
         ''' </summary>
         Private Sub TimerTick(sender As Object, e As EventArgs) Handles _calculationCheckTimer.Elapsed
-            IsProjectCalcOff = (DirectCast(_objProject, MSProject.Application).Calculation = PjCalculation.pjManual)
+            IsProjectCalcOff = (_objProject.Calculation = PjCalculation.pjManual)
         End Sub
 
         Public Sub New(view As View.ImpactTrackerView)
