@@ -58,9 +58,9 @@ Public Class ExcelReportHelper
     ''' synchronous call.
     ''' </summary>
     Public Sub RunReportMethod(runMethod As Action(Of Excel.Workbook, Action(Of String, Boolean)), progressMethod As Action(Of String, Boolean))
-        ' This workaround was added April 13, 2026 to allow
-        ' Excel to be more responsive, at least on the first
-        ' run after the application has been opened.
+        ' The report runs on its own thread so Excel stays
+        ' responsive, at least on the first run after the
+        ' application has been opened.
         Dim threadException As Exception = Nothing
 
         ' An exception on the worker thread would not reach this caller, so it is captured here

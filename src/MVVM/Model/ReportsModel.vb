@@ -148,7 +148,7 @@ Namespace MVVM.Model
                         ' Failures while resetting Topmost are swallowed so they cannot replace
                         ' the result or exception from opening the prior file.
                         Try
-                            'make sure the main window regains focus - bug fix re: where the prior project isn't opening behind the sched assist window
+                            'make sure the main window regains focus, so the prior project does not open behind the Schedule Assistant window
                             ReportsViewModel.ViewWindow.Dispatcher.Invoke(
                                 Sub()
                                     ReportsViewModel.ViewWindow.Topmost = False
@@ -186,7 +186,7 @@ Namespace MVVM.Model
                         ' DashboardReport is selected, only the last one is kept.
                         If report.GetType Is GetType(DashboardReport) Then
                             'skip the dashboard report until all other reports are populated
-                            'bug fix - if this is selected but running on a very large schedule, could run out of memory if processing at the same time as the others
+                            'run alone, since processing it at the same time as the others could run out of memory on a very large schedule
                             dashboard = report
                         Else
                             ' Cancellation is only checked between reports, not while one is
