@@ -5,6 +5,7 @@ Imports ScheduleAssistant.Core
 Imports ScheduleAssistant.MVVM.Model
 Imports ScheduleAssistant.MVVM.ViewModel
 Imports Excel = Microsoft.Office.Interop.Excel
+Imports MSProject = Microsoft.Office.Interop.MSProject
 
 ''' <summary>
 ''' Schedule Reports where Mono can run it: the workbook steps of ReportsModel.RunReports through
@@ -55,6 +56,20 @@ Public Class ReportsTests
                                          End Sub))
 
         Assert.Equal("no Slipped Tasks table", failure.Message)
+    End Sub
+
+    <Fact>
+    Public Sub ADashboardRowBinsALiveTasksSlackAndLeavesAFinishedTaskInNoBin()
+        Dim project = New MSProject.Application().Projects.Add()
+        Dim live = project.Tasks.Add("Pour Footings")
+        Dim finished = project.Tasks.Add("Survey Site")
+        finished.ActualFinish = #3/1/2024 5:00:00 PM#
+
+        ' As DashboardReport.SetReportData builds each row from the task's base data.
+        Dim rows = {live, finished}.Select(Function(t) New DashboardTaskData().CreateFromBase(ReportTaskData.GetBaseFromProject(t))).ToList()
+        rows.ForEach(Sub(row) row.SetAdditionalProperties(project))
+
+        Assert.Equal({"0d", ""}, rows.Select(Function(row) row.SlackBinText))
     End Sub
 
     <Theory>

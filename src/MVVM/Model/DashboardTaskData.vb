@@ -177,8 +177,7 @@ Namespace MVVM.Model
                 ' If it's a negative number or exactly zero then set the flags.
                 If totalSlackDays < 0 Then
                     ' TotalSlack is in minutes. At 8 hours per day, 2400 / 480 = 5 days gives
-                    ' LessThanTen, and 4800 / 480 = 10 gives TenPlus. Finished tasks never reach
-                    ' this point and keep their previous SlackBin.
+                    ' LessThanTen, and 4800 / 480 = 10 gives TenPlus.
                     Me.SlackBin = SlackBins.Negative
                 ElseIf totalSlackDays = 0 Then
                     Me.SlackBin = SlackBins.Zero
@@ -194,6 +193,8 @@ Namespace MVVM.Model
                     Me.SlackBin = SlackBins.TenPlus
                 End If
 
+            Else
+                Me.SlackBin = SlackBins.None
             End If
 
         End Sub

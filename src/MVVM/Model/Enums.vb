@@ -16,6 +16,8 @@ Namespace MVVM.Model
     End Enum
 
     Public Enum SlackBins As Integer
+        ' A finished task has no remaining slack, so it falls in no bin.
+        None = -1
         Negative = 0
         Zero = 1
         LessThanTen = 2
