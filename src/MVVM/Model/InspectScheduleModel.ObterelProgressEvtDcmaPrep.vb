@@ -250,7 +250,7 @@ Namespace MVVM.Model
                             MessageBoxIcon.Question
                         )
                         ScheduleAssistant.Core.Message.ShowMessage(args, ViewWindow)
-                        If args.Result = DialogResult.No Then Exit Sub
+                        If args.Result = DialogResult.No Then Throw New OperationCanceledException()
                         ' Once the user has agreed, the second prompt below is skipped.
                         completelyExcluded = True
                     End If
@@ -272,7 +272,7 @@ Namespace MVVM.Model
                     If Not completelyExcluded AndAlso active.Count / percentExcluded >= 0.9 Then
                         Dim activeArgs = New ShowMessageBoxArgs(msg, _title, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                         ScheduleAssistant.Core.Message.ShowMessage(activeArgs, ViewWindow)
-                        If activeArgs.Result = DialogResult.No Then Exit Sub
+                        If activeArgs.Result = DialogResult.No Then Throw New OperationCanceledException()
                     End If
                 End If
 
