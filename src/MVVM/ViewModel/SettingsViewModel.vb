@@ -664,16 +664,17 @@ Public Class SettingsViewModel
 			End If
 			Dim destFilePath As String
 
-			' The copy is taken from the file on disk, so it holds the last saved state of the
-			' current profile. Unsaved edits are handled by the prompt in the ProfileName setter.
-			' CopyFile does not overwrite, but GetNewProfileName has already rejected existing
-			' names.
+			' The new file is written from the settings in memory, so it holds the window's values,
+			' unsaved edits included, and the current profile's file stays as last saved.
+			' GetNewProfileName has already rejected existing names.
 			destFilePath = IO.Path.Combine(SettingsFile.DirectoryName, newProfileName & ".xml")
-			My.Computer.FileSystem.CopyFile(SettingsFile.FullName, destFilePath)
+			Settings.Save(New IO.FileInfo(destFilePath))
 
 			' The list entry goes in before the switch, so the selector can hold the new name when
-			' ProfileName raises its change.
+			' ProfileName raises its change. The edits are already in the new file, so the
+			' setter's save prompt is not shown.
 			ProfileList.Add(newProfileName)
+			HasChanged = False
 			ProfileName = newProfileName
 			SaveProfile(displaySuccess:=False)
 
@@ -1056,8 +1057,10 @@ Public Class SettingsViewModel
 			End If
 		End If
 
-		' Selection falls back to Default Profile, which GetProfileList keeps on disk.
+		' Selection falls back to Default Profile, which GetProfileList keeps on disk. Unsaved edits
+		' belonged to the deleted profile, so they are dropped rather than saved back into its file.
 		ProfileList.Remove(ProfileName)
+		HasChanged = False
 		ProfileName = "Default Profile"
 
 	End Sub
