@@ -138,7 +138,7 @@ Public Class AddinModule
             For Each task As Microsoft.Office.Interop.MSProject.Task In myTasks
                 ' ActualFinish holds a date only once the summary has finished. Otherwise IsDate
                 ' returns False and the summary stays expanded.
-                If task IsNot Nothing AndAlso task.Summary And IsDate(task.ActualFinish) Then
+                If task IsNot Nothing AndAlso task.Summary AndAlso IsDate(task.ActualFinish) Then
                     ' Collapsing an ancestor of the selected task hides that task, so re-selecting
                     ' it by Find is skipped.
                     If idsNotToHide.Contains(task.UniqueID) Then
