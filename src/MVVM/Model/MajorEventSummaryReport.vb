@@ -420,7 +420,7 @@ Partial Public Class MajorEventSummaryReport
                     currentCol += 1
                     reportSheet.Cells(currentTableRow, currentCol).Value = currentItem.TotalSlackDisplay
                     currentCol += 1
-                    If hasExistingTrendData Then
+                    If hasExistingTrendData AndAlso trendDataColumnHeaders.Count > 0 Then
                         Dim currentCell As String = ExcelHelper.GetExcelColumnLetter(currentCol - 3)
                         Dim priorCell As String = ExcelHelper.GetExcelColumnLetter(currentCol - 2)
                         ' The delta is written as a formula, not a value. currentCol has moved
