@@ -499,7 +499,7 @@ Namespace MVVM.ViewModel
 
                     ' Every switch value from Prefix to Suffix must exist in the loaded
                     ' dictionary. A missing key throws and ends up in the load-failure message
-                    ' below.
+                    ' below, and the empty lists stay.
                     For switch As AffixSwitch = AffixSwitch.Prefix To AffixSwitch.Suffix
                         For Each a As AddAffixData In _settings.AffixList(switch)
                             ' ViewModel and ParentDataGridSwitch are not serialized, so they are
@@ -513,6 +513,7 @@ Namespace MVVM.ViewModel
                 End If
 
             Catch
+                _settings = Nothing
                 Message.ShowMessage(New ShowMessageBoxArgs($"The {_title} utility was not able to load your previously saved settings. Your prefix and suffix lists may not load correctly.", _title, MessageBoxButtons.OK, MessageBoxIcon.Error), ViewWindow)
             End Try
         End Sub
