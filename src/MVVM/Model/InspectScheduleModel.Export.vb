@@ -486,8 +486,9 @@ Partial Public Class InspectScheduleModel
 
             For Each chkData In selectedChecks
                 ' If the task in question was not harvested during a check, it doesn't need to be marked on the sheet 
-                ' because it will remain blank.
-                If Not exclusionData.ContainsKey(chkData.UniqueID) OrElse
+                ' because it will remain blank. OBTEREL checks have no column, so they are skipped.
+                If Not chkColumnIndices.ContainsKey(chkData.UniqueID) OrElse
+                    Not exclusionData.ContainsKey(chkData.UniqueID) OrElse
                     Not exclusionData.Item(chkData.UniqueID).Contains(tsk.UniqueID) Then Continue For
 
                 excludeSheet.Cells(rowIndex, chkColumnIndices(chkData.UniqueID)).Value = "X"
