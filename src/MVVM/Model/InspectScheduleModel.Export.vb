@@ -48,9 +48,9 @@ Partial Public Class InspectScheduleModel
                 Return
             End If
 
-            ' This blocks the export only when none of the selected checks has run; at least one
-            ' run check lets it proceed.
-            If Not selectedChecks.Any(Function(chk As InspectScheduleViewModel.InspectCheckData) chk.CheckHasRun) Then
+            ' A selected check that has not run would be exported as a FAIL with a count of 0, so
+            ' any such check blocks the export.
+            If selectedChecks.Any(Function(chk As InspectScheduleViewModel.InspectCheckData) Not chk.CheckHasRun) Then
                 Core.Message.ShowMessage(New ShowMessageBoxArgs("All checks selected for export must be run first.", _title,
                                                     MessageBoxButtons.OK, MessageBoxIcon.Information), ViewWindow)
                 Return
