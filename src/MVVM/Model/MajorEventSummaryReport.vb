@@ -126,6 +126,12 @@ Partial Public Class MajorEventSummaryReport
             Return calendarResult
         End If
 
+        ' The period lookups below take the Status Date as a Date, so "NA" stops here.
+        calendarResult = ValidateStatus()
+        If Not calendarResult.IsValid Then
+            Return calendarResult
+        End If
+
         'If the report period can be found in the reporting calendar, move on to other settings validations
         If Not UseMonthlyTrend AndAlso Not UseWeeklyTrend Then
             calendarResult = ValidationResult.Failure("Please select either a weekly or monthly trend to use for this report.")
@@ -420,7 +426,9 @@ Partial Public Class MajorEventSummaryReport
                     currentCol += 1
                     reportSheet.Cells(currentTableRow, currentCol).Value = currentItem.TotalSlackDisplay
                     currentCol += 1
-                    If hasExistingTrendData AndAlso trendDataColumnHeaders.Count > 0 Then
+                    ' trendData holds only this UID's snapshot values, so the delta needs a value in
+                    ' the newest snapshot column.
+                    If hasExistingTrendData AndAlso trendData IsNot Nothing AndAlso trendData.ContainsKey(trendDataColumnHeaders.Last()) Then
                         Dim currentCell As String = ExcelHelper.GetExcelColumnLetter(currentCol - 3)
                         Dim priorCell As String = ExcelHelper.GetExcelColumnLetter(currentCol - 2)
                         ' The delta is written as a formula, not a value. currentCol has moved
