@@ -9,8 +9,8 @@ Imports MSProject = Microsoft.Office.Interop.MSProject
 
 ''' <summary>
 ''' Schedule Reports where Mono can run it: the workbook steps of ReportsModel.RunReports through
-''' ExcelReportHelper against the Excel stand-in, the look-ahead intervals, and the reporting calendar
-''' and CEI trend data the reports save and read. ReportsModel, the report classes and ReportsSettings
+''' ExcelReportHelper against the Excel stand-in, the look-ahead intervals, the reporting calendar
+''' and CEI trend data the reports save and read, and the Dashboard and Slipped Tasks rows. ReportsModel, the report classes and ReportsSettings
 ''' (whose known types are the reports) keep the window, so they are not run here.
 ''' </summary>
 Public Class ReportsTests
@@ -59,17 +59,37 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
-    Public Sub ADashboardRowBinsALiveTasksSlackAndLeavesAFinishedTaskInNoBin()
+    Public Sub ADashboardWithoutAnExclusionFieldKeepsEveryTaskAndBinsOnlyTheLiveOnes()
         Dim project = New MSProject.Application().Projects.Add()
         Dim live = project.Tasks.Add("Pour Footings")
         Dim finished = project.Tasks.Add("Survey Site")
         finished.ActualFinish = #3/1/2024 5:00:00 PM#
 
-        ' As DashboardReport.SetReportData builds each row from the task's base data.
-        Dim rows = {live, finished}.Select(Function(t) New DashboardTaskData().CreateFromBase(ReportTaskData.GetBaseFromProject(t))).ToList()
+        ' As ReportsModel reads the tasks with the profile's exclusion field, here "Not Applicable"
+        ' (-1), and DashboardReport.SetReportData drops the excluded ones and builds each row.
+        Dim tasks = {live, finished}.Select(Function(t) ReportTaskData.GetBaseFromProject(t, -1)).ToList()
+        Dim rows = tasks.Where(Function(t) Not t.ExcludeFieldValue.Contains("{SLT}")).Select(Function(t) New DashboardTaskData().CreateFromBase(t)).ToList()
         rows.ForEach(Sub(row) row.SetAdditionalProperties(project))
 
         Assert.Equal({"0d", ""}, rows.Select(Function(row) row.SlackBinText))
+    End Sub
+
+    <Theory>
+    <InlineData(60, Nothing)>
+    <InlineData(75, "Est%=60 | %CAM=75 | Dur=1 day | Rem=0.4 days")>
+    Public Sub ASlippedTaskIsAtRiskOnlyWhenItsCamPercentIsOffByMoreThanTheThreshold(camPercent As Integer, atRisk As String)
+        Dim project = New MSProject.Application().Projects.Add()
+        Dim task = project.Tasks.Add("Pour Footings")
+        task.BaselineStart = #3/1/2024 8:00:00 AM#
+        task.BaselineFinish = #3/1/2024 5:00:00 PM#
+        task.PercentComplete = 60
+        task.SetField(MSProject.PjField.pjTaskNumber1, camPercent)
+
+        ' As SlippedTasksReport.SetReportData builds each slip, with a risk threshold of 10.
+        Dim slip = SlipTaskData.CreateFromBase(ReportTaskData.GetBaseFromProject(task))
+        slip.SetAdditionalProperties(project, MSProject.PjField.pjTaskNumber1, 10, 5, 10)
+
+        Assert.Equal(atRisk, slip.TaskAtRiskText)
     End Sub
 
     <Theory>

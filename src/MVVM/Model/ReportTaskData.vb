@@ -80,7 +80,8 @@ Public Class ReportTaskData
 			.TotalSlack = CLng(task.TotalSlack),
 			.Duration = CLng(task.Duration),
 			.PercentComplete = CUInt(task.PercentComplete),
-			.OutlineLevel = task.OutlineLevel
+			.OutlineLevel = task.OutlineLevel,
+			.ExcludeFieldValue = ""
 		}
 
 		' Dates stay Nothing unless the field holds a date value.
@@ -89,7 +90,8 @@ Public Class ReportTaskData
 		If IsDate(task.ActualStart) Then data.ActualStart = task.ActualStart
 		If IsDate(task.ActualFinish) Then data.ActualFinish = task.ActualFinish
 
-		' With the default of -1, ExcludeFieldValue stays Nothing.
+		' With the default of -1 ("Not Applicable"), ExcludeFieldValue stays empty, so the reports'
+		' exclusion filters exclude no task.
 		If ExclusionFieldId > 0 Then 'exclude field is used to mark task that are to be excluded from processing in a project
 			data.ExcludeFieldValue = task.GetField(CType(CInt(ExclusionFieldId), PjField))
 		End If
