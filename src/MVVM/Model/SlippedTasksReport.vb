@@ -67,8 +67,9 @@ Public Class SlippedTasksReport
     End Property
 
     Public Overrides Function ValidateSettings() As ValidationResult
-        ' This report has no settings of its own to check, so it always validates.
-        Return ValidationResult.Success()
+        ' This report has no settings of its own to check. Its slip tests need the Status Date,
+        ' without which SetReportData builds no data and the sheet would look like no task slipped.
+        Return ValidateStatus()
     End Function
 
 
