@@ -985,6 +985,9 @@ Public Class SettingsViewModel
 		' The list and selection change only after the file rename succeeded.
 		ProfileList.Remove(oldName)
 		ProfileList.Add(newName)
+		' The name moves first, so the setter's save prompt writes unsaved edits into the renamed
+		' file instead of recreating the old one.
+		_profileName = newName
 		ProfileName = newName
 
 		' The folder is renamed only after the file rename succeeded, and only when the target
