@@ -10,8 +10,9 @@ Imports MSProject = Microsoft.Office.Interop.MSProject
 ''' <summary>
 ''' Schedule Reports where Mono can run it: the workbook steps of ReportsModel.RunReports through
 ''' ExcelReportHelper against the Excel stand-in, the look-ahead intervals, the reporting calendar
-''' and CEI trend data the reports save and read, and the Dashboard and Slipped Tasks rows. ReportsModel, the report classes and ReportsSettings
-''' (whose known types are the reports) keep the window, so they are not run here.
+''' and CEI trend data the reports save and read, and the Dashboard and Slipped Tasks rows.
+''' ReportsModel, the report classes and ReportsSettings (whose known types are the reports) keep
+''' the window, so they are not run here.
 ''' </summary>
 Public Class ReportsTests
 
